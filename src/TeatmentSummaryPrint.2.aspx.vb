@@ -1,9 +1,9 @@
 #Region " Imports "
 
-Imports Cylaza.Mediware.CAS
-Imports Cylaza.Mediware.CAS.Core
-Imports Cylaza.Mediware.CAS.Domain
-Imports Cylaza.Mediware.PdfGenerator
+Imports Cylaza.Sysatro.CAS
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Sysatro.PdfGenerator
 Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
 
@@ -304,10 +304,10 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 End If
 
                 If Not IsNothing(Request("IpNo")) And Not IsNothing(Request("Mode")) Then
-                    Dim strIpNo As String
+                    Dim strIpNumber As String
                     Dim strHospitalCode As String
                     Dim strPtNo As String
-                    strIpNo = Request("IpNo")
+                    strIpNumber = Request("IpNo")
                     strHospitalCode = Request("Mode")
                     strPtNo = Request("CallFrom")
 
@@ -315,7 +315,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                     genFunc.ConvertToDate(ipConsultDto.VisitDate.ToString("dd/MM/yyyy"), dateSearch, "dd/MM/yyyy")
 
 
-                    Dim dvEMRIP As System.Web.UI.HtmlControls.HtmlGenericControl = ipDynamicPageDisplayBLL.GetHTMLDataForDynamicDisplay(strIpNo, strHospitalCode, dateSearch, sCareUserCode, strPtNo, "", "", "")
+                    Dim dvEMRIP As System.Web.UI.HtmlControls.HtmlGenericControl = ipDynamicPageDisplayBLL.GetHTMLDataForDynamicDisplay(strIpNumber, strHospitalCode, dateSearch, sCareUserCode, strPtNo, "", "", "")
 
                     If Not IsNothing(dvEMRIP) Then
                         Dim strBilHTML As New IO.StringWriter

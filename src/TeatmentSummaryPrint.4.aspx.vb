@@ -227,7 +227,7 @@ Partial Class EMR_TeatmentSummaryPrint
             Dim sTreatmentSummary As String = ""
             Dim sCCHistory As String = ""
             Dim sExaminationSummary As String = ""
-            sExaminationSummary = objOp.EMR_LoadTreatment_Sum(Request.Item("PT_NO"), Request.Item("DoCode"), Request.Item("opn_key"), Request.Item("MultiVitals"), Request.Item("VisitNo"), Request.Item("ExmSum"), Request.Item("HIDEPRESCRIPTION"), Request.Item("VisitDate"), Request.Item("EX"), Request.Item("HospId"), Request.Item("From"), Request.Item("VisitSlno"), Request.Item("Mode"), "P", "", Print_Capital)
+            sExaminationSummary = LoadTreatment_Summary(Request.Item("PT_NO"), Request.Item("DoCode"), Request.Item("opn_key"), Request.Item("VisitNo"), Request.Item("MultiVitals"))
 
             Dim sMedicationHistory As String = ""
             If Not String.IsNullOrEmpty(OpDto.MedicationHistory) Then
@@ -251,7 +251,7 @@ Partial Class EMR_TeatmentSummaryPrint
 
 
                 Dim objLab As New LabResultBLL
-                sCCHistory = objLab.LoadLabResult(Request.Item("DoCode"), Request.Item("PT_NO"), "", Request.Item("BillNo"), Request.Item("Fdate"), Request.Item("Tdate"), Request.Item("Serial"), Request.Item("PdCode"), Request.Item("PdCodeSub"), Request.Item("OsnSlno"), Request.Item("callfrom"), Request.Item("Cmodule"), Request.Item("Order"), "", Request.Item("Page"), Request.Item("Type"), Request.Item("Module"), "", "D", "N", False, False, "", "", "", "N").ToString()
+                sCCHistory = LoadLabResult(Mode)
                 If sCCHistory <> "" Then
                     sCCHistory = "<h3 class='PrintSubTitle' >LAB RESULT</h3> <br/>" + sCCHistory
                     Dim iCnt As Integer = 0

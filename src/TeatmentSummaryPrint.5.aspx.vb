@@ -4,10 +4,10 @@ Imports System.Resources
 Imports System.Globalization
 Imports System.Web.UI
 Imports System.Web
-Imports Cylaza.Mediware.CAS.Core.BasicMasterDtoListInstance
-Imports Cylaza.Mediware.CAS.Core
+Imports Cylaza.Sysatro.CAS.Core.BasicMasterDtoListInstance
+Imports Cylaza.Sysatro.CAS.Core
 Imports System.Web.UI.HtmlControls
-Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Sysatro.CAS.Domain
 Imports System.Text
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf
@@ -16,7 +16,7 @@ Imports iTextSharp.text.xml
 Imports SautinSoft
 Imports System.Web.UI.WebControls
 Imports System.Net.Mail
-Imports Cylaza.Mediware.PdfGenerator
+Imports Cylaza.Sysatro.PdfGenerator
 
 Partial Public Class EMR_TeatmentSummaryPrint
     Inherits System.Web.UI.Page

@@ -3,9 +3,9 @@ Imports System.Text
 Imports System.Globalization
 Imports System.Web
 Imports System.Web.UI
-Imports Cylaza.Mediware.CAS.Core
-Imports Cylaza.Mediware.CAS.Domain
-Imports Cylaza.Mediware.PdfGenerator
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Sysatro.PdfGenerator
 Imports System.Data.OleDb
 Imports System.Reflection
 
@@ -204,7 +204,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
             GenFun.ConvertToDate(strVisitdate, dtdate, "dd/MM/yyyy hh:mm:ss tt")
             Dim fromDate As String = dtdate.ToString("dd/MM/yyyy", CultureInfo.InstalledUICulture)
             Dim ToDate As String = dtdate.ToString("dd/MM/yyyy", CultureInfo.InstalledUICulture)
-            strLabResult = LabBLL.LoadLabResult(Request("DoCode"), Request("PT_NO"), "", Request("BillNo"), fromDate, ToDate, Request("Serial"), Request("PdCode"), Request("PdCodeSub"), Request("OsnSlno"), "", Request("Cmodule"), Request("Order"), "", Request("Page"), Request("Type"), Request("Module"), "", "D", "N", False, False, "", "", "", "N").ToString()
+            strLabResult = LoadLabResult(PrintMode)
             If strLabResult <> "" Then
                 strLabResult = "<h3 class='PrintSubTitle' >LAB RESULT</h3> <br/>" & strLabResult
             End If

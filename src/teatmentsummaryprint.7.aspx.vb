@@ -14,9 +14,9 @@ Partial Class EMR_TeatmentSummaryPrint
         Dim rsDifferentialCount As DataTable
         Dim rsRTF As DataTable
 
-        Dim IPConsultDto As Cylaza.Mediware.CAS.Core.IPConsultDto
-        Dim IPConsultBLL As Cylaza.Mediware.CAS.Domain.IPConsultBLL
-        Dim LabResult As New Cylaza.Mediware.CAS.Domain.LabResultBLL
+        Dim IPConsultDto As Cylaza.Sysatro.CAS.Core.IPConsultDto
+        Dim IPConsultBLL As Cylaza.Sysatro.CAS.Domain.IPConsultBLL
+        Dim LabResult As New Cylaza.Sysatro.CAS.Domain.LabResultBLL
         Dim ink As Integer
         Dim iIT, iO, iV, iRTF, iRE, ifo, iDC, iGr As Integer
         Dim strSpName As String
@@ -37,8 +37,8 @@ Partial Class EMR_TeatmentSummaryPrint
         rsDifferentialCount = New DataTable
         rsGroupFreeFormData = New DataTable
         rsRTF = New DataTable
-        IPConsultDto = New Cylaza.Mediware.CAS.Core.IPConsultDto()
-        IPConsultBLL = New Cylaza.Mediware.CAS.Domain.IPConsultBLL()
+        IPConsultDto = New Cylaza.Sysatro.CAS.Core.IPConsultDto()
+        IPConsultBLL = New Cylaza.Sysatro.CAS.Domain.IPConsultBLL()
 
         strSpName = ""
         ink = 1
@@ -55,7 +55,7 @@ Partial Class EMR_TeatmentSummaryPrint
             Dim d1 As Date
             Dim d2 As Date
             Dim DtOpvisits As DataTable
-            Dim opBLL As New Cylaza.Mediware.CAS.Domain.OpConsultBLL
+            Dim opBLL As New Cylaza.Sysatro.CAS.Domain.OpConsultBLL
             DtOpvisits = New DataTable
             DtOpvisits = opBLL.GetOpVisits(Request("PT_NO"), "", 0)
             If DtOpvisits.Rows.Count > 0 Then
