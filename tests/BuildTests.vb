@@ -4,31 +4,31 @@ Public Class BuildTests
 
     <Fact>
     Public Sub SignInGuard_SendsAnUnsignedVisitorToTheSignInPageAndBack()
-        Dim site As New Site
+        Dim browser As New Site
         Dim visit As New OpVisit
-        site.GetPage(visit.Url())
-        Assert.Equal(Net.HttpStatusCode.Found, site.LastStatus)
-        Assert.StartsWith("/SignIn.aspx?ReturnUrl=", site.LastLocation)
+        browser.GetPage(visit.Url())
+        Assert.Equal(Net.HttpStatusCode.Found, browser.LastStatus)
+        Assert.StartsWith("/SignIn.aspx?ReturnUrl=", browser.LastLocation)
 
         Dim userCode As String = Site.NewKey("U")
         Site.Sql("INSERT INTO USERS (US_CODE, USC_NAME, HO_CODE) VALUES (@p0, 'nurse joy', 'H1')", userCode)
-        Dim signInUrl As String = site.LastLocation
-        site.PostBack(signInUrl, site.GetPage(signInUrl), "txtUserCode=" & userCode & "&btnSignIn=Sign+in")
-        Assert.Equal(visit.Url(), Uri.UnescapeDataString(site.LastLocation))
+        Dim signInUrl As String = browser.LastLocation
+        browser.PostBack(signInUrl, browser.GetPage(signInUrl), "txtUserCode=" & userCode & "&btnSignIn=Sign+in")
+        Assert.Equal(visit.Url(), Uri.UnescapeDataString(browser.LastLocation))
 
-        Dim html As String = site.GetPage(visit.Url())
-        Assert.Equal(Net.HttpStatusCode.OK, site.LastStatus)
+        Dim html As String = browser.GetPage(visit.Url())
+        Assert.Equal(Net.HttpStatusCode.OK, browser.LastStatus)
         Assert.Contains("id=""PrintAreaDiv""", html)
         Assert.Contains("Printed by Nurse Joy", html)
     End Sub
 
     <Fact>
     Public Sub SignIn_RefusesAnUnknownUser()
-        Dim site As New Site
-        Dim html As String = site.GetPage("/SignIn.aspx")
-        Assert.Contains("Unknown user.", site.PostBack("/SignIn.aspx", html, "txtUserCode=nobody&btnSignIn=Sign+in"))
-        site.GetPage(New OpVisit().Url())
-        Assert.Equal(Net.HttpStatusCode.Found, site.LastStatus)
+        Dim browser As New Site
+        Dim html As String = browser.GetPage("/SignIn.aspx")
+        Assert.Contains("Unknown user.", browser.PostBack("/SignIn.aspx", html, "txtUserCode=nobody&btnSignIn=Sign+in"))
+        browser.GetPage(New OpVisit().Url())
+        Assert.Equal(Net.HttpStatusCode.Found, browser.LastStatus)
     End Sub
 
     <Fact>
@@ -43,12 +43,12 @@ Public Class BuildTests
 
     <Fact>
     Public Sub HospitalInformation_FillsTheHeaderFromTheHospitalThatMhCodeNames()
-        Dim site As New Site
-        site.SignIn()
+        Dim browser As New Site
+        browser.SignIn()
         Dim visit As New OpVisit
         Dim code As String = Site.NewKey("H")
         Site.Sql("INSERT INTO HOSPITAL VALUES (@p0, 'St Mary Clinic', '9 Harbour Road', '555-0199', 'desk@stmary.example')", code)
-        Dim html As String = site.GetPage(visit.Url("&MhCode=" & code))
+        Dim html As String = browser.GetPage(visit.Url("&MhCode=" & code))
         Assert.Contains("<h2>St Mary Clinic</h2>", html)
         Assert.Contains("9 Harbour Road", html)
         Assert.Contains("Phone: 555-0199", html)

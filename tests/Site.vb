@@ -4,10 +4,12 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Npgsql
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>The running site as a user meets it: requests with a session cookie, rows put in its database, PDFs read back.</summary>
 Public Class Site
     Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("EMR_URL"), "http://127.0.0.1:8080")
-    Public Shared ReadOnly SiteRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "site"))
+    Public Shared ReadOnly SiteRoot As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(Site).Assembly.Location), "..", "..", "..", "..", "site"))
     Private ReadOnly cookies As New CookieContainer
 
     Public LastStatus As HttpStatusCode
