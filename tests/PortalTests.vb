@@ -35,7 +35,7 @@ Public Class PortalTests
         Dim visit As New OpVisit
         Site.Sql("INSERT INTO DIAGNOSIS VALUES (@p0, @p1, 'J45', 'Asthma', 1, 0)", visit.OpnKey, visit.PtNo)
         Dim browser As New Site
-        Dim html As String = browser.GetPage(PreviewUrl(visit, "H1", "0" & Signature(visit).Substring(1)))
+        Dim html As String = browser.GetPage(PreviewUrl(visit, "H1", Signature(visit).Replace("a", "b").Replace("1", "2")))
         Assert.StartsWith("Authentication failed", html)
         Assert.Contains("$('form').hide();", html)
         Assert.DoesNotContain("Asthma", html)

@@ -17,3 +17,19 @@ Public Class OpVisit
         Return "/EMR/TeatmentSummaryPrint.aspx?PT_NO=" & PtNo & "&opn_key=" & OpnKey & "&DoCode=" & DoCode & "&VisitDate=01/12/2026&VisitNo=" & VisitNo & extra
     End Function
 End Class
+
+''' <summary>A patient admitted under a doctor, with the admission's consultation on 02/12/2026.</summary>
+Public Class IpAdmission
+    Public ReadOnly Visit As New OpVisit("mary jones")
+    Public ReadOnly IpNo As String = Site.NewKey("IP")
+    Public ReadOnly OpnKey As Long = CLng(Site.Scalar("SELECT (random() * 1e12)::bigint"))
+
+    Public Sub New()
+        Site.Sql("INSERT INTO ADMISSION VALUES (@p0, @p1, '2026-12-01 08:00', 'B-12', @p0)", IpNo, Visit.PtNo)
+        Site.Sql("INSERT INTO IP_CONSULT (OPN_KEY, PT_NO, IP_NO, DO_CODE, VisitDate, IPOthrDiagnosis, IPOthrAdvice) VALUES (@p0, @p1, @p2, @p3, '2026-12-02 09:00', 'suspected sepsis', 'keep nil by mouth')", OpnKey, Visit.PtNo, IpNo, Visit.DoCode)
+    End Sub
+
+    Public Function Url(Optional ByVal extra As String = "") As String
+        Return "/EMR/TeatmentSummaryPrint.aspx?Mode=IP&PT_NO=" & Visit.PtNo & "&IpNo=" & IpNo & "&opn_key=" & OpnKey & "&DoCode=" & Visit.DoCode & "&printfrom=IP" & extra
+    End Function
+End Class

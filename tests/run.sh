@@ -9,7 +9,7 @@ dotnet build "$ROOT/tests/Tests.vbproj" -c Release -v q -nologo >"$RUN/testbuild
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe)
 rm -f "$ROOT/site/Logs/Error.log"
 set +e
-MONO_IOMAP=all mono "$RUNNER" "$ROOT/tests/bin/Release/net48/Tests.dll" -xml "$RUN/results.xml" -noappdomain "$@"
+mono "$RUNNER" "$ROOT/tests/bin/Release/net48/Tests.dll" -xml "$RUN/results.xml" -noappdomain "$@"
 set -e
 passed=$(grep -o 'passed="[0-9]*"' "$RUN/results.xml" | head -1 | tr -dc 0-9)
 failed=$(grep -o 'failed="[0-9]*"' "$RUN/results.xml" | head -1 | tr -dc 0-9)
