@@ -16,7 +16,7 @@ if [ -n "$missing" ]; then
 fi
 
 mkdir -p "$RUN"
-for f in "$RUN"/*.pid; do [ -f "$f" ] && kill "$(cat "$f")" 2>/dev/null; rm -f "$f"; done
+for f in "$RUN"/*.pid; do [ -f "$f" ] && { kill "$(cat "$f")" 2>/dev/null || true; }; rm -f "$f"; done
 [ -f "$RUN/pg/postmaster.pid" ] && su postgres -c "/usr/lib/postgresql/15/bin/pg_ctl -D $RUN/pg -m fast stop" >/dev/null || true
 
 dotnet build "$ROOT/src/App.vbproj" -c Release -v q -nologo
@@ -26,7 +26,7 @@ if [ ! -f "$ROOT/site/Scripts/jquery.min.js" ]; then
     cp "$RUN/npm/node_modules/jquery/dist/jquery.min.js" "$ROOT/site/Scripts/"
 fi
 cp "$ROOT/stubs/SignIn.aspx" "$ROOT/site/SignIn.aspx"
-mkdir -p "$ROOT/site/Documents/Temp" "$RUN/ftp"
+mkdir -p "$ROOT/site/Documents/Temp" "$RUN/ftp/PatientDocs"
 
 # PostgreSQL: a fresh cluster with the schema
 rm -rf "$RUN/pg"; mkdir -p "$RUN/pg"; chown postgres "$RUN/pg"
@@ -62,7 +62,7 @@ http {
     }
 }
 CONF
-[ -f "$RUN/nginx/nginx.pid" ] && kill "$(cat "$RUN/nginx/nginx.pid")" 2>/dev/null && sleep 1
+if [ -f "$RUN/nginx/nginx.pid" ]; then kill "$(cat "$RUN/nginx/nginx.pid")" 2>/dev/null || true; sleep 1; fi
 nginx -c "$RUN/nginx.conf"
 
 for i in $(seq 1 60); do

@@ -185,7 +185,7 @@ Partial Class EMR_TeatmentSummaryPrint
 
             Dim tempFolder As String = Path.GetFullPath(Server.MapPath(".") + "\..\Documents\Temp\")
             Dim pdfPath As String = Path.GetFullPath(tempFolder + filename)
-            If Not String.Equals(Path.GetDirectoryName(pdfPath) & "\", tempFolder, StringComparison.OrdinalIgnoreCase) Then
+            If Not String.Equals(Path.GetDirectoryName(pdfPath) & Path.DirectorySeparatorChar, tempFolder, StringComparison.OrdinalIgnoreCase) Then
                 Throw New ArgumentException("Invalid file name.")
             End If
 
@@ -282,6 +282,7 @@ Partial Class EMR_TeatmentSummaryPrint
             xmlParse.Parse(New StringReader(sw.ToString()))
             xmlParse.Flush()
             doc.Close()
+            pdfStream.Close()
             If PdfUpload(pdfStream.Name.ToString, filename) = True Then
                 RunScript("$('#imgbtnclose').click();", False)
             End If

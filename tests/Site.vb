@@ -74,6 +74,7 @@ Public Class Site
     Public Function PostBack(ByVal path As String, ByVal html As String, ByVal fields As String) As String
         Dim form As String = fields
         For Each m As Match In Regex.Matches(html, "<input type=""hidden"" name=""(__[A-Z]+)"" id=""\1"" value=""([^""]*)""")
+            If fields.Contains(m.Groups(1).Value & "=") Then Continue For
             form &= "&" & m.Groups(1).Value & "=" & Uri.EscapeDataString(WebUtility.HtmlDecode(m.Groups(2).Value))
         Next
         Return GetPage(path, form)
