@@ -19,7 +19,7 @@ mkdir -p "$RUN"
 for f in "$RUN"/*.pid; do [ -f "$f" ] && { kill "$(cat "$f")" 2>/dev/null || true; }; rm -f "$f"; done
 [ -f "$RUN/pg/postmaster.pid" ] && su postgres -c "/usr/lib/postgresql/15/bin/pg_ctl -D $RUN/pg -m fast stop" >/dev/null || true
 
-dotnet build "$ROOT/src/App.vbproj" -c Release -v q -nologo
+dotnet build "$ROOT/src/App.vbproj" -c Release -v q -nologo -clp:ErrorsOnly
 if [ ! -f "$ROOT/site/Scripts/jquery.min.js" ]; then
     mkdir -p "$RUN/npm" "$ROOT/site/Scripts"
     (cd "$RUN/npm" && npm install --silent --no-audit --no-fund jquery@3 >/dev/null)

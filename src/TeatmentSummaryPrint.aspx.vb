@@ -210,7 +210,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
             End If
             strTranslationHtml = strTranslationHtml.Replace("[LAB]", strLabResult)
 
-            strRadioResult = LabBLL.LoadRadiologyResult(Request("DoCode"), "N", "", fromDate, Request("Tdate"), ToDate, Request("BillNo"), "", "", Request("PT_NO"), "", "Y", Request("OsnSlno"), Request("Serial")).ToString().Trim()
+            strRadioResult = LabBLL.LoadRadiologyResult(Request("DoCode"), "N", "", fromDate, ToDate, Request("Tdate"), Request("BillNo"), "", "", Request("PT_NO"), "", "Y", Request("OsnSlno"), Request("Serial")).ToString().Trim()
             If strRadioResult <> "" Then
                 strRadioResult = "<h3 class='PrintSubTitle' >RADIOLOGY RESULT</h3> <br/>" & strRadioResult
             End If

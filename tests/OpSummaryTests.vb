@@ -21,6 +21,7 @@ Public Class OpSummaryTests
         Assert.Contains("John Smith", html)
         Assert.Contains("Patient Treatment Summary", html)
         Assert.Contains("Dr. alice brown", html)
+        Assert.Contains("<div id='divDeptDrs'", html)
         Assert.Contains("Chest pain (3 Days)", html)
         Assert.Contains("I20.9", html)
         Assert.Contains("Angina pectoris", html)
@@ -66,6 +67,9 @@ Public Class OpSummaryTests
         Assert.DoesNotContain("id=""imgbtnclose""", html)
 
         Assert.Contains("window.print();", browser.GetPage(visit.Url("&ExtPrint=Y")))
+
+        Site.Sql("UPDATE DOCTOR SET DOC_SIGNATURE = @p0 WHERE DO_CODE = @p1", IO.File.ReadAllBytes(IO.Path.Combine(Site.SiteRoot, "img", "print.png")), visit.DoCode)
+        Assert.Contains("<span> <img src='data:image//png;base64,", browser.GetPage(visit.Url()))
 
         Site.Sql("UPDATE DOCTOR_SETTINGS SET HideTreatmentSummHospitalHead = 'Y', HideTreatmentSummDrHead = 'Y', DefaultDocLabel = 'Consultant' WHERE DO_CODE = @p0", visit.DoCode)
         html = browser.GetPage(visit.Url())

@@ -5,7 +5,7 @@ set -e
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 RUN=${EMR_RUN:-/tmp/emr-run}
 bash "$ROOT/start.sh"
-dotnet build "$ROOT/tests/Tests.vbproj" -c Release -v q -nologo >"$RUN/testbuild.log" || { cat "$RUN/testbuild.log"; exit 1; }
+dotnet build "$ROOT/tests/Tests.vbproj" -c Release -v q -nologo -clp:ErrorsOnly >"$RUN/testbuild.log" || { cat "$RUN/testbuild.log"; exit 1; }
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe)
 rm -f "$ROOT/site/Logs/Error.log"
 set +e
