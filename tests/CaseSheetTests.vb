@@ -13,6 +13,7 @@ Public Class CaseSheetTests
     Public Sub Print_FilesTheEncryptedCaseSheetOnTheFtpServer()
         Dim adm As New IpAdmission
         Site.Sql("INSERT INTO DIAGNOSIS VALUES (@p0, @p1, 'A41.9', 'Sepsis unspecified', 1, 0)", adm.OpnKey, adm.Visit.PtNo)
+        Site.Sql("INSERT INTO SURGERY_REQUEST (IP_NO, PT_NO, SurgeryName, SurgeryDate, DoctorName, RequestStatus) VALUES (@p0, @p1, 'Laparotomy', '2026-12-03 08:00', 'alice brown', 'Requested')", adm.IpNo, adm.Visit.PtNo)
         Dim html As String = PrintCaseSheet(adm)
         Dim fileName As String = adm.Visit.PtNo & "_" & adm.IpNo & "_" & Date.Now.ToString("ddMMyyyy") & ".pdf"
         Dim filed As String = IO.Path.Combine(FtpRoot, "PatientDocs", adm.Visit.PtNo, "NS_IPCaseSheet", fileName)
@@ -22,6 +23,7 @@ Public Class CaseSheetTests
         Dim text As String = Site.PdfText(pdf, adm.Visit.PtNo)
         Assert.Contains("Mary Jones", text)
         Assert.Contains("Sepsis unspecified", text)
+        Assert.Contains("Laparotomy", text)
         Assert.Equal(1L, CLng(Site.Scalar("SELECT count(*) FROM PATIENT_FILE WHERE PT_NO = @p0 AND IP_NO = @p1 AND FILE_NAME = @p2 AND DESCRIPTION = 'NS_IPCaseSheet'", adm.Visit.PtNo, adm.IpNo, fileName)))
         Assert.False(IO.File.Exists(IO.Path.Combine(Site.SiteRoot, "Documents", "Temp", fileName)))
         Assert.Contains("$('#imgbtnclose').click();", html)
