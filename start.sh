@@ -7,7 +7,7 @@ RUN=${EMR_RUN:-/tmp/emr-run}
 PGPORT=5433; FTPPORT=2121; FCGIPORT=9000; HTTPPORT=${EMR_HTTP_PORT:-8080}
 
 missing=""
-for p in mono-complete mono-fastcgi-server4 nginx-light postgresql libgdiplus python3-pyftpdlib poppler-utils; do
+for p in mono-complete mono-fastcgi-server4 nginx-light postgresql libgdiplus python3-pyftpdlib poppler-utils curl; do
     dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"
 done
 if [ -n "$missing" ]; then
