@@ -87,14 +87,18 @@ Namespace Cylaza.Sysatro.CAS.Core
             End Using
         End Function
 
-        ''' <summary>Fills a DTO's properties from the same-named columns of the query's first row.</summary>
+        ''' <summary>A DTO from the query's first row (a default one when there is none).</summary>
         Public Function GetDto(Of T As New)(ByVal sql As String, ParamArray values() As Object) As T
-            Dim dto As New T
             Dim dt As DataTable = GetDataTable(sql, values)
-            If dt.Rows.Count = 0 Then Return dto
+            Return If(dt.Rows.Count = 0, New T, ToDto(Of T)(dt.Rows(0)))
+        End Function
+
+        ''' <summary>Fills a DTO's properties from the row's same-named columns that hold a value.</summary>
+        Public Function ToDto(Of T As New)(ByVal row As DataRow) As T
+            Dim dto As New T
             For Each prop As PropertyInfo In GetType(T).GetProperties()
-                If dt.Columns.Contains(prop.Name) AndAlso Not IsDBNull(dt.Rows(0)(prop.Name)) Then
-                    prop.SetValue(dto, Convert.ChangeType(dt.Rows(0)(prop.Name), prop.PropertyType))
+                If row.Table.Columns.Contains(prop.Name) AndAlso Not IsDBNull(row(prop.Name)) Then
+                    prop.SetValue(dto, Convert.ChangeType(row(prop.Name), prop.PropertyType))
                 End If
             Next
             Return dto

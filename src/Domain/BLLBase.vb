@@ -74,9 +74,7 @@ Namespace Cylaza.Sysatro.CAS.Domain
             Next
             Dim list As New List(Of DoctorDto)
             For Each row As DataRow In Query("SELECT A.* FROM " & DoctorView & " WHERE 1 = 1" & where, values.ToArray()).Rows
-                list.Add(New DoctorDto With {.DoCode = row("DoCode") & "", .Salutation = row("SALUTATION") & "", .DocName = row("DocName") & "",
-                    .DocQualification = row("DocQualification") & "", .DepartmentName = row("DepartmentName") & "", .Speciality = row("SPECIALITY") & "",
-                    .DocRegNo = row("DocRegNo") & "", .DocPhone = row("DocPhone") & ""})
+                list.Add(Db.ToDto(Of DoctorDto)(row))
             Next
             Return list
         End Function
