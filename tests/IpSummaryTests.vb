@@ -39,18 +39,10 @@ Public Class IpSummaryTests
 
     <Fact>
     Public Sub Pdf_WhenTheTemplateAsksForIt_IsTheSummaryAsPdf()
-        Dim template As String = IO.Path.Combine(Site.SiteRoot, "Html", "IpTreatmentSummary.html")
-        Dim original As String = IO.File.ReadAllText(template)
         Dim browser As New Site
         browser.SignIn()
         Dim adm As IpAdmission = FullAdmission()
-        Dim pdf As Byte()
-        Try
-            IO.File.WriteAllText(template, original & "<!-- PDFFORMAT -->")
-            pdf = browser.GetBytes(adm.Url())
-        Finally
-            IO.File.WriteAllText(template, original)
-        End Try
+        Dim pdf As Byte() = browser.GetBytesWithPdfTemplate(adm.Url(), "Html/IpTreatmentSummary.html")
         Assert.Equal("application/pdf", browser.LastContentType)
         Dim text As String = Site.PdfText(pdf)
         Assert.Contains("Mary Jones", text)

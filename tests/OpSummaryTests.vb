@@ -34,18 +34,10 @@ Public Class OpSummaryTests
 
     <Fact>
     Public Sub Pdf_WhenTheTemplateAsksForIt_IsTheSummaryAsPdf()
-        Dim template As String = IO.Path.Combine(Site.SiteRoot, "html", "TreatmentSlip.html")
-        Dim original As String = IO.File.ReadAllText(template)
         Dim browser As New Site
         browser.SignIn()
         Dim visit As OpVisit = FullVisit()
-        Dim pdf As Byte()
-        Try
-            IO.File.WriteAllText(template, original & "<!-- PDFFORMAT -->")
-            pdf = browser.GetBytes(visit.Url())
-        Finally
-            IO.File.WriteAllText(template, original)
-        End Try
+        Dim pdf As Byte() = browser.GetBytesWithPdfTemplate(visit.Url(), "html/TreatmentSlip.html")
         Assert.Equal("application/pdf", browser.LastContentType)
         Dim text As String = Site.PdfText(pdf)
         Assert.Contains("John Smith", text)

@@ -70,6 +70,18 @@ Public Class Site
         Return System.Text.Encoding.UTF8.GetString(GetBytes(path, form))
     End Function
 
+    ''' <summary>Requests the path while the site's template (relative to the site) ends with the PDFFORMAT marker.</summary>
+    Public Function GetBytesWithPdfTemplate(ByVal path As String, ByVal template As String) As Byte()
+        Dim file As String = IO.Path.Combine(SiteRoot, template)
+        Dim original As String = IO.File.ReadAllText(file)
+        Try
+            IO.File.WriteAllText(file, original & "<!-- PDFFORMAT -->")
+            Return GetBytes(path)
+        Finally
+            IO.File.WriteAllText(file, original)
+        End Try
+    End Function
+
     ''' <summary>Posts the page's form back with the given fields (the hidden ASP.NET fields come from the page).</summary>
     Public Function PostBack(ByVal path As String, ByVal html As String, ByVal fields As String) As String
         Dim form As String = fields
