@@ -189,7 +189,7 @@ Partial Class EMR_TeatmentSummaryPrint
                 Throw New ArgumentException("Invalid file name.")
             End If
 
-            Dim pdfStream As New FileStream(pdfPath, FileMode.OpenOrCreate)
+            Dim pdfStream As New FileStream(pdfPath, FileMode.Create)
             Dim writer As PdfWriter = PdfWriter.GetInstance(doc, pdfStream)
             Dim myEncoding As New System.Text.UTF8Encoding
 
@@ -228,7 +228,7 @@ Partial Class EMR_TeatmentSummaryPrint
 
             Dim HasPrintCapital As String = "N"
 
-            If printdata.IndexOf("<!--[sPrescCapital=Y]-->") > 0 Then
+            If printdata.IndexOf("<!--[sPrescCapital=Y]-->") >= 0 Then
                 HasPrintCapital = "Y"
             End If
 
@@ -329,6 +329,7 @@ Partial Class EMR_TeatmentSummaryPrint
 
             If FolderCreate(foldr_name, ptftpusername, ptftppassword, ptfilename, ptfilefolder & Request("pt_no") & "/") = True Then
                 If UploadFile(FileName, ptfilename & "/" & foldr_name & sfilename, _htldto.FtpUserName, _htldto.FtpPassword) = True Then
+                    Dim fileSize As Long = New FileInfo(FileName).Length
                     File.Delete(FileName)
 
                     OPfc.DocCode = Request("DOCODE")
@@ -338,7 +339,7 @@ Partial Class EMR_TeatmentSummaryPrint
                     OPfc.PatientDescription = "NS_IPCaseSheet"
                     OPfc.PatientFileName = sfilename
                     OPfc.PatientFileType = "Document"
-                    OPfc.PatientFileSize = Math.Round(Val(sfilename.Length) / 1024, 0).ToString
+                    OPfc.PatientFileSize = Math.Round(Val(fileSize) / 1024, 0).ToString
                     OPfc.UserCode = Session("UserCode")
                     OPfc.IpNo = Request("IpNo")
                     OPfc.ftpFileName = sfilename
@@ -378,6 +379,7 @@ Partial Class EMR_TeatmentSummaryPrint
             ftpstream.Write(readbytes, 0, readbytes.Length)
             ftpstream.Close()
             fptresponse = ftpreq.GetResponse()
+            fptresponse.Close()
             Return True
         Catch ex As WebException
             Dim ftpResponse As FtpWebResponse = ex.Response
@@ -398,9 +400,11 @@ Partial Class EMR_TeatmentSummaryPrint
 
         Catch ex As WebException
             Dim ftpResponse As FtpWebResponse = ex.Response
+            If ftpResponse Is Nothing Then Throw
             ftpResponse.Close()
             If ftpResponse.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable Then
                 If InStr(ftpResponse.StatusDescription, "The system cannot find the path specified") > 0 Then
+                    If folder_name = patientfolder Then Return False
                     If FolderCreate(patientfolder, userName, pass, ftpPath, patientfolder) = True Then
                         If FolderCreate(folder_name, userName, pass, ftpPath, patientfolder) = True Then
                             Return True

@@ -154,7 +154,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
 
                             sb.AppendLine("<div class='divArticle' >")
-                            If drForFr1("ICD_TYPE") = 1 Then
+                            If Not IsDBNull(drForFr1("ICD_TYPE")) AndAlso drForFr1("ICD_TYPE") = 1 Then
                                 sb.AppendLine("? ")
                             End If
                             sb.AppendLine(drForFr1("ICD_CODE") & " - " & drForFr1("ICD_DESC") & " </div>")
@@ -980,6 +980,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                             End If
 
                             If sFreq = "" Then
+                                If bIsPrescriptionHideEnabled = False Then sb.AppendLine("<td class='TableData' style='text-align:center'>" & dMedicineDosage & " </td>")
                                 sb.AppendLine("<td class='TableData'></td>")
                             End If
                         Else
@@ -1002,6 +1003,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
 
                         sb.AppendLine("<td class='TableData'>" & Server.HtmlEncode(IIf(IsDBNull(DrmedicineReq("Remarks")), "", DrmedicineReq("Remarks")).ToString()) & "</td>")
+                        sCurrentAdvice = ""
                         If DrmedicineReq("ADV_STATUS") = 1 Then
                             sCurrentAdvice = "Stop"
                         ElseIf DrmedicineReq("ADV_STATUS") = 2 Then
@@ -1101,6 +1103,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                                 sb.AppendLine("<td " & dvRow & " class='TableData'>" & IIf(IsDBNull(DrApprovedPres("Period")), "", DrApprovedPres("Period")) & "</td>")
                             End If
                             sb.AppendLine("<td " & dvRow & " class='TableData'>" & Server.HtmlEncode(IIf(IsDBNull(DrApprovedPres("Remarks")), "", DrApprovedPres("Remarks")).ToString()) & "</td>")
+                            sCurrentAdvice = ""
                             If DrApprovedPres("ADV_STATUS") = 1 Then
                                 sCurrentAdvice = "Stop"
                             ElseIf DrApprovedPres("ADV_STATUS") = 2 Then

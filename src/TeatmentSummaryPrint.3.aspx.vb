@@ -145,6 +145,7 @@ Partial Class EMR_TeatmentSummaryPrint
                                 sHTMLContent += "<td class='TableData'>" & HttpUtility.HtmlEncode(Convert.ToString(IIf(IsDBNull(drPres("Route")), "", drPres("Route")))) & "</td>"
                                 sHTMLContent += "<td class='TableData' style='text-align:center'>" & HttpUtility.HtmlEncode(Convert.ToString(IIf(IsDBNull(drPres("Period")), "", drPres("Period")))) & " day(s)</td>"
                                 sHTMLContent += "<td class='TableData'>" & HttpUtility.HtmlEncode(Convert.ToString(IIf(IsDBNull(drPres("Remarks")), "", drPres("Remarks")))) & "</td>"
+                                StatusDisplay = ""
                                 If drPres("Status") = 1 Then
                                     StatusDisplay = "Stop"
                                 ElseIf drPres("Status") = 2 Then
@@ -186,7 +187,7 @@ Partial Class EMR_TeatmentSummaryPrint
                     ' The grouping below depends on this sort. Rows of one PROCNAME must be
                     ' adjacent, with the newest request first inside each group.
                     Dim Dt() As DataRow = dtinvs.Select("", "PROCNAME Asc,ReqDate desc")
-                    Dim sluinvs As Integer
+                    Dim sluinvs As Integer = 0
                     For Each drinvs As DataRow In Dt
                         ' desc is reset to "" for each verbal order, so the first group of every
                         ' order gets its own heading row.
@@ -264,7 +265,7 @@ Partial Class EMR_TeatmentSummaryPrint
         Try
 
             Using ms = New MemoryStream(bytes)
-                Dim img = System.Drawing.Image.FromStream(ms)
+                System.Drawing.Image.FromStream(ms).Dispose()
             End Using
         Catch ex As ArgumentException
             genFunc.AddToLogFile("Method Name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception Name: " + ex.Message + " Exception Source : " + ex.Source)

@@ -39,10 +39,10 @@ Partial Class EMR_TeatmentSummaryPrint
             Dim reader As StreamReader = fileInfo.OpenText()
             FormatedData = Server.HtmlDecode(reader.ReadToEnd())
             reader.Close()
-            If FormatedData.IndexOf("PDFFORMAT") > 0 Then PrintType = "Y"
+            If FormatedData.IndexOf("PDFFORMAT") >= 0 Then PrintType = "Y"
 
             Dim Print_Capital As String = "N"
-            If FormatedData.IndexOf("<!--[sPrescCapital=Y]-->") > 0 Then
+            If FormatedData.IndexOf("<!--[sPrescCapital=Y]-->") >= 0 Then
                 Print_Capital = "Y"
             End If
 
@@ -125,12 +125,13 @@ Partial Class EMR_TeatmentSummaryPrint
 
                                     Dim ms As New MemoryStream(imageData)
                                     Dim imgDocSignq As New HtmlImage()
-                                    Dim imgdatasignq As String = "data:image//png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
+                                    Dim imgdatasignq As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                     FormatedData = FormatedData.Replace("[Sign]", "<span> <img src='" & imgdatasignq & "' alt=''/></span>")
                                 End If
                             End If
                         End If
                     End If
+                    FormatedData = FormatedData.Replace("[Sign]", "")
 
                 Else
                     FormatedData = FormatedData.Replace("[DoCode]", "")
@@ -372,6 +373,8 @@ Partial Class EMR_TeatmentSummaryPrint
                     Response.ContentEncoding = System.Text.Encoding.UTF8
                     Response.BinaryWrite(pdfBytes)
                     Response.HeaderEncoding = System.Text.Encoding.UTF8
+                    Response.Flush()
+                    Response.SuppressContent = True
                     ApplicationInstance.CompleteRequest()
                 End If
             End If

@@ -393,7 +393,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                     sb.AppendLine(IIf(Val(dr("HEADC")) <> 0, "<tr><td style='background-color: #E7E4E4;'>Head Circum</td><td>  <b> " & dr("HEADC") & " cm </b></td></tr>", ""))
                     sb.AppendLine(IIf(Val(dr("BIRTHWEIGHT")) <> 0, "<tr><td style='background-color: #E7E4E4;'>Birth Weight</td><td>  <b> " & dr("BIRTHWEIGHT") & " kg </b></td></tr>", ""))
                     sb.AppendLine(IIf(Val(dr("WAISTC")) <> 0, "<tr><td style='background-color: #E7E4E4;'>Waist Circum</td><td>  <b> " & dr("WAISTC") & " cm </b></td></tr>", ""))
-                    sb.AppendLine(IIf(Val(dr("HIPC")) <> 0, "<tr><td style='background-color: #E7E4E4;'>Hip Circum</td><td>  <b> " & dr("HIPC") & " cm </b></td></tr", ""))
+                    sb.AppendLine(IIf(Val(dr("HIPC")) <> 0, "<tr><td style='background-color: #E7E4E4;'>Hip Circum</td><td>  <b> " & dr("HIPC") & " cm </b></td></tr>", ""))
                     sb.AppendLine(IIf(Val(dr("MIDARMC")) <> 0, "<tr><td style='background-color: #E7E4E4;'>Mid-arm Circumference</td><td>  <b> " & dr("MIDARMC") & " cm </b></td></tr>", ""))
                     sb.AppendLine(IIf(Val(dr("HEADNECKC")) <> 0, "<tr><td style='background-color: #E7E4E4;'>Head Neck Circumference</td><td>  <b> " & dr("HEADNECKC") & " cm </b></td></tr>", ""))
                     sb.AppendLine(IIf(Val(dr("SPO2")) <> 0, "<tr><td style='background-color: #E7E4E4;'>SpO<sub>2</sub></td><td>  <b> " & dr("SPO2") & " % </b></td></tr>", ""))
@@ -827,7 +827,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                     sb.AppendLine("<tr><td  class='PrintSubTitle'>Remarks</td><td>&nbsp;</td></tr>")
                     sb.AppendLine("<tr><td colspan='2' align='left' style='white-space:pre-wrap;'>" & HttpUtility.HtmlEncode(objOpConsult.DisposalRemarks.Trim()) & "</td></tr>")
                 End If
-                sb.AppendLine(" </table'>")
+                sb.AppendLine(" </table>")
             End If
 
 
@@ -1012,18 +1012,18 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
                     Result = If(IsDBNull(dtDialysis(i)("DPD_STARTDATE")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" + CDate(dtDialysis(i)("DPD_STARTDATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "</td>")
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialysis Start Date:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialysis Start Date:&nbsp</b></td>" + Result + "</tr>")
                     End If
 
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("DFC_DESC")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("DFC_DESC") & "</td>")
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialysis Frequency:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialysis Frequency:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("DPN_DRYWEIGHT")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("DPN_DRYWEIGHT") & "&nbspKg</td>")
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dry Weight:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dry Weight:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     If Not IsDBNull(dtDialysis(i)("DTC_CODE")) Then
@@ -1043,17 +1043,17 @@ Partial Public Class EMR_TeatmentSummaryPrint
                         Result = String.Empty
                     End If
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialysis Type:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialysis Type:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("DTC_DESC")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("DTC_DESC") & "</td>")
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialyzer Type:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialyzer Type:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("DPN_DURATION")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("DPN_DURATION") & "&nbspHours</td>")
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Duration:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Duration:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     If dtDialysis(i)("PRC_HEPARENMODEL").ToString = "Y" Then
@@ -1062,45 +1062,45 @@ Partial Public Class EMR_TeatmentSummaryPrint
                         Result = ""
                     End If
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Heparin Model:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Heparin Model:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("ACC_DESC")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("ACC_DESC") & "</td>")
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Anticoagulation:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Anticoagulation:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("ACC_TYPE")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("ACC_TYPE") & "</td>")
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Anticoagulation Type:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Anticoagulation Type:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("PRN_DOSAGE")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("PRN_DOSAGE") & "</td>")
-                    If (Result <> String.Empty And dtDialysis(i)("PRN_DOSAGE") <> 0) Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dosage:&nbsp</b></td" + Result + "</tr>")
+                    If (Result <> String.Empty AndAlso dtDialysis(i)("PRN_DOSAGE") <> 0) Then
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dosage:&nbsp</b></td>" + Result + "</tr>")
                     End If
 
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("PRN_INFUICION")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("PRN_INFUICION") & "&nbspml/hour</td>")
-                    If (Result <> String.Empty And dtDialysis(i)("PRN_INFUICION") <> 0) Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Infusion:&nbsp</b></td" + Result + "</tr>")
+                    If (Result <> String.Empty AndAlso dtDialysis(i)("PRN_INFUICION") <> 0) Then
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Infusion:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("PRN_PUMPSPEED")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("PRN_PUMPSPEED") & "&nbspml/s</td>")
-                    If (Result <> String.Empty And dtDialysis(i)("PRN_PUMPSPEED") <> 0) Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Blood Flow Rate:&nbsp</b></td" + Result + "</tr>")
+                    If (Result <> String.Empty AndAlso dtDialysis(i)("PRN_PUMPSPEED") <> 0) Then
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Blood Flow Rate:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("PRN_DIALYSATE")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & dtDialysis(i)("PRN_DIALYSATE") & "&nbspml/s</td>")
-                    If (Result <> String.Empty And dtDialysis(i)("PRN_DIALYSATE") <> 0) Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialysate Flow Rate:&nbsp</b></td" + Result + "</tr>")
+                    If (Result <> String.Empty AndAlso dtDialysis(i)("PRN_DIALYSATE") <> 0) Then
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Dialysate Flow Rate:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     If dtDialysis(i)("DPC_HBV").ToString = "Y" Then
                         If Not IsDBNull(dtDialysis(i)("DPD_HBV_DATE")) Then
                             Result = IIf(IsDBNull(dtDialysis(i)("DPD_HBV_DATE")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" + CDate(dtDialysis(i)("DPD_HBV_DATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "</td>")
                         End If
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>HBsAg:&nbsp</b>Yes&nbsp&nbsp&nbsp&nbsp</td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>HBsAg:&nbsp</b>Yes&nbsp&nbsp&nbsp&nbsp</td>" + Result + "</tr>")
                     End If
 
                     Result = String.Empty
@@ -1109,7 +1109,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
                             Result = IIf(IsDBNull(dtDialysis(i)("DPD_HCV_DATE")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" + CDate(dtDialysis(i)("DPD_HCV_DATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "</td>")
                         End If
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>HCV:&nbsp</b>Yes&nbsp&nbsp&nbsp&nbsp</td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>HCV:&nbsp</b>Yes&nbsp&nbsp&nbsp&nbsp</td>" + Result + "</tr>")
                     End If
 
                     Result = String.Empty
@@ -1117,7 +1117,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                         If Not IsDBNull(dtDialysis(i)("DPD_HIV_DATE")) Then
                             Result = IIf(IsDBNull(dtDialysis(i)("DPD_HIV_DATE")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" + CDate(dtDialysis(i)("DPD_HIV_DATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "</td>")
                         End If
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>HIV:&nbsp</b>Yes&nbsp&nbsp&nbsp&nbsp</td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>HIV:&nbsp</b>Yes&nbsp&nbsp&nbsp&nbsp</td>" + Result + "</tr>")
                     End If
 
                     Result = String.Empty
@@ -1126,7 +1126,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
                             Result = IIf(IsDBNull(dtDialysis(i)("DPD_HBSAB_DATE")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" + CDate(dtDialysis(i)("DPD_HBSAB_DATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "</td>")
                         End If
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>HBsAb:&nbsp</b>Yes&nbsp&nbsp&nbsp&nbsp</td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>HBsAb:&nbsp</b>Yes&nbsp&nbsp&nbsp&nbsp</td>" + Result + "</tr>")
                     End If
 
                     Result = String.Empty
@@ -1142,12 +1142,12 @@ Partial Public Class EMR_TeatmentSummaryPrint
                         Result = "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" + Result + "</td>"
                     End If
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Patient Status:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Patient Status:&nbsp</b></td>" + Result + "</tr>")
                     End If
                     Result = String.Empty
                     Result = IIf(IsDBNull(dtDialysis(i)("PRC_REMARK")) = True, "", "<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:3px;' >" & HttpUtility.HtmlEncode(dtDialysis(i)("PRC_REMARK").ToString()) & "</td>")
                     If Result <> String.Empty Then
-                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Remarks:&nbsp</b></td" + Result + "</tr>")
+                        sb.AppendLine("<tr><td style='height:12px;padding-bottom:8px;'><b>Remarks:&nbsp</b></td>" + Result + "</tr>")
                     End If
 
                     'Comorbidities data added 20-14-23
@@ -1159,7 +1159,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                         Result = String.Empty
 
 
-                        If Not IsDBNull(dtCommorbidities(i)("CBC_CODE")) Then
+                        If Not IsDBNull(dtCommorbidities(0)("CBC_CODE")) Then
 
                             sb.AppendLine("<td class='SubText' style='height:12px;padding-top:4px;color:#fff;'>Comorbidities</td>")
                             For Each row In dtCommorbidities.Rows

@@ -82,7 +82,8 @@ Partial Public Class EMR_TeatmentSummaryPrint
                     Page = Request("Page")
                 End If
                 If Page = "APIResultPreview" Then
-                    If GenFun.GetHMACSHA256(Request("VisitNo").ToString & Request("OPN_KEY").ToString, "ElAPISession", True) = Request("Session").ToString() Then
+                    Dim signedVisit As OpConsultDto = New OpConsultBLL().GetOpConsultation(Request("OPN_KEY"))
+                    If GenFun.GetHMACSHA256(Request("VisitNo").ToString & Request("OPN_KEY").ToString, "ElAPISession", True) = Request("Session").ToString() AndAlso signedVisit.PatientNo = Request("PT_NO") AndAlso signedVisit.VisitNo = Request("VisitNo") Then
                         Dim objBLL As New PortalUserBLL()
                         Dim dt As DataTable = objBLL.GetPortalSettings(Request("HoCode"))
                         If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
@@ -166,11 +167,11 @@ Partial Public Class EMR_TeatmentSummaryPrint
             strTranslationHtml = Server.HtmlDecode(strReadr.ReadToEnd)
             strReadr.Close()
 
-            If strTranslationHtml.IndexOf("PDFFORMAT") > 0 Then
+            If strTranslationHtml.IndexOf("PDFFORMAT") >= 0 Then
                 PrintPdf = "Y"
             End If
 
-            If strTranslationHtml.IndexOf("<!--[sPrescCapital=Y]-->") > 0 Then
+            If strTranslationHtml.IndexOf("<!--[sPrescCapital=Y]-->") >= 0 Then
                 prescPrintCapital = "Y"
             End If
 
@@ -236,6 +237,8 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
                     Response.BinaryWrite(pdfByteArray)
                     Response.HeaderEncoding = System.Text.Encoding.UTF8
+                    Response.Flush()
+                    Response.SuppressContent = True
                     ApplicationInstance.CompleteRequest()
                 End If
             End If

@@ -118,6 +118,7 @@ Partial Class EMR_TeatmentSummaryPrint
                         Continue For
                 End Select
 
+                strSpName = rtrSet(iIT)("PG_CODE").ToString
                 Select Case rtrSet(iIT)("PDC_REPTYPE")
                     Case "I", "N", "X"
 
@@ -154,6 +155,7 @@ Partial Class EMR_TeatmentSummaryPrint
                             rsNormalDesc = LabResult.GetNormalValue(rtrSet(iIT)("BMC_SLNO"), "")
                             labData = labData & "<td class='TableData'>"
                             drN = rsNormalDesc.Select("BMC_CNT=" & rtrSet(iIT)("BMC_CNT").ToString(), "", DataViewRowState.CurrentRows)
+                            ink = 1
                             For iV = 0 To drN.Length - 1
                                 If drN(iV)("PDC_REPTYPE").ToString = "I" Then
 
@@ -211,6 +213,7 @@ Partial Class EMR_TeatmentSummaryPrint
                         htmlCode.Append("")
 
                         DtSpecimenDetails = LabResult.GetHistopathology(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT")).Select("TSC_MAIN_PDCODESUB='" & rtrSet(iIT)("PD_CODE") & "'")
+                        rsGroupHistoProData = New DataTable
                         If DtSpecimenDetails.Count > 0 Then
                             rsGroupHistoProData = DtSpecimenDetails.CopyToDataTable()
                         End If
@@ -226,19 +229,19 @@ Partial Class EMR_TeatmentSummaryPrint
 
 
                             htmlCode.Append("<div class='ReportHeader'>Type of Specimen:</div><br/>")
-                            htmlCode.Append("<div><article>" & rsGroupHistoProData.Rows(iO)("HPC_SITETAKEN") & "</article><div>")
+                            htmlCode.Append("<div><article>" & rsGroupHistoProData.Rows(iO)("HPC_SITETAKEN") & "</article></div>")
                             htmlCode.Append("<div class='ReportHeader'>Clinical Details:</div><br/>")
-                            htmlCode.Append("<div ><article>" & rsGroupHistoProData.Rows(iO)("HPC_CLINICAL") & "</article><div>")
+                            htmlCode.Append("<div ><article>" & rsGroupHistoProData.Rows(iO)("HPC_CLINICAL") & "</article></div>")
                             htmlCode.Append("<div class='ReportHeader'>Provisional Clinical Diagonosis:</div><br/>")
-                            htmlCode.Append("<div><article>" & rsGroupHistoProData.Rows(iO)("HPC_DIAGNOSIS") & "</article><div>")
+                            htmlCode.Append("<div><article>" & rsGroupHistoProData.Rows(iO)("HPC_DIAGNOSIS") & "</article></div>")
                             htmlCode.Append("<div class='ReportHeader'>Gross Description:</div><br/>")
-                            htmlCode.Append("<div ><article>" & rsGroupHistoProData.Rows(iO)("HPC_HISTORY") & "</article><div>")
+                            htmlCode.Append("<div ><article>" & rsGroupHistoProData.Rows(iO)("HPC_HISTORY") & "</article></div>")
                             htmlCode.Append("<div class='ReportHeader'>Microscopic Description:</div><br/>")
-                            htmlCode.Append("<div ><article>" & rsGroupHistoProData.Rows(iO)("HPC_MICROSCOPIC") & "</article><div>")
+                            htmlCode.Append("<div ><article>" & rsGroupHistoProData.Rows(iO)("HPC_MICROSCOPIC") & "</article></div>")
                             htmlCode.Append("<div class='ReportHeader'>Diagonosis:</div><br/>")
-                            htmlCode.Append("<div><article>" & rsGroupHistoProData.Rows(iO)("HPC_DIAGNOSIS") & "</article><div>")
+                            htmlCode.Append("<div><article>" & rsGroupHistoProData.Rows(iO)("HPC_DIAGNOSIS") & "</article></div>")
                             htmlCode.Append("<div class='ReportHeader'>Comment:</div><br/>")
-                            htmlCode.Append("<div ><article>" & rsGroupHistoProData.Rows(iO)("HDC_COMMENT") & "</article><div>")
+                            htmlCode.Append("<div ><article>" & rsGroupHistoProData.Rows(iO)("HDC_COMMENT") & "</article></div>")
 
                         Next
                         labData = labData & htmlCode.ToString()
@@ -454,6 +457,7 @@ Partial Class EMR_TeatmentSummaryPrint
                             htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             For ifo = 0 To rsRTF.Rows.Count - 1
+                                strLabResult = String.Empty
                                 If rsRTF.Rows(ifo)("tsc_resultinfile") = "Y" Then
 
                                     If Not IsDBNull(rsRTF.Rows(ifo)("tsc_resultfilename")) Then
@@ -482,8 +486,8 @@ Partial Class EMR_TeatmentSummaryPrint
                                         strLabResult = ConvertRtfToText(strLabResult, True, True)
                                     End If
                                 End If
+                                htmlCode.Append(strLabResult)
                             Next
-                            htmlCode.Append(strLabResult)
 
                         End If
                         labData = labData & htmlCode.ToString()

@@ -31,7 +31,7 @@ Public Class CaseSheetTests
     End Sub
 
     <Fact>
-    Public Sub Print_WhenTheFtpServerRefusesTheLogin_IsLoggedAndNotRecorded()
+    Public Sub Print_WhenTheFtpServerRefusesTheLoginOrLacksTheBaseFolder_IsLoggedAndNotRecorded()
         Dim adm As New IpAdmission
         Site.Sql("UPDATE HOSPITAL_SETTINGS SET FtpPassword = 'wrong'")
         Try
@@ -42,6 +42,17 @@ Public Class CaseSheetTests
         Assert.Equal(0L, CLng(Site.Scalar("SELECT count(*) FROM PATIENT_FILE WHERE PT_NO = @p0", adm.Visit.PtNo)))
         Assert.Contains("Method : UploadFile", Site.LogText())
         Assert.False(IO.Directory.Exists(IO.Path.Combine(FtpRoot, "PatientDocs", adm.Visit.PtNo, "NS_IPCaseSheet")))
+
+        Site.Sql("UPDATE HOSPITAL_SETTINGS SET FtpImagePath = 'ftp://127.0.0.1:2121/missing'")
+        Dim html As String
+        Try
+            html = PrintCaseSheet(adm)
+        Finally
+            Site.Sql("UPDATE HOSPITAL_SETTINGS SET FtpImagePath = 'ftp://127.0.0.1:2121'")
+        End Try
+        Assert.Contains("Mary Jones", html)
+        Assert.DoesNotContain("$('#imgbtnclose').click();", html)
+        Assert.Equal(0L, CLng(Site.Scalar("SELECT count(*) FROM PATIENT_FILE WHERE PT_NO = @p0", adm.Visit.PtNo)))
     End Sub
 
 End Class

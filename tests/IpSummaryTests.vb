@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 Public Class IpSummaryTests
 
     ''' <summary>An admission with a diagnosis, allergies, a rounds note, a medicine request, vitals, a verbal order and a nursing note.</summary>
@@ -21,11 +23,14 @@ Public Class IpSummaryTests
     Public Sub Summary_ShowsTheAdmissionsRecords()
         Dim browser As New Site
         browser.SignIn()
-        Dim html As String = browser.GetPage(FullAdmission().Url())
+        Dim adm As IpAdmission = FullAdmission()
+        Site.Sql("INSERT INTO DIAGNOSIS VALUES (@p0, @p1, 'R50.9', 'Fever of unknown origin', 2, NULL)", adm.OpnKey, adm.Visit.PtNo)
+        Dim html As String = browser.GetPage(adm.Url())
         Assert.Contains("Progress Notes Summary", html)
         Assert.Contains("Mary Jones", html)
         Assert.Contains("B-12", html)
         Assert.Contains("Sepsis unspecified", html)
+        Assert.Contains("Fever of unknown origin", html)
         Assert.Contains("Bactrim", html)
         Assert.Contains("Peanuts", html)
         Assert.Contains("Febrile overnight", html)
@@ -44,6 +49,7 @@ Public Class IpSummaryTests
         Dim adm As IpAdmission = FullAdmission()
         Dim pdf As Byte() = browser.GetBytesWithPdfTemplate(adm.Url(), "Html/IpTreatmentSummary.html")
         Assert.Equal("application/pdf", browser.LastContentType)
+        Assert.EndsWith("%%EOF", System.Text.Encoding.ASCII.GetString(pdf).TrimEnd())
         Dim text As String = Site.PdfText(pdf)
         Assert.Contains("Mary Jones", text)
         Assert.Contains("Sepsis unspecified", text)
@@ -64,7 +70,7 @@ Public Class IpSummaryTests
     End Sub
 
     <Fact>
-    Public Sub ApprovedPrescriptions_AndNoKnownAllergies()
+    Public Sub ApprovedPrescriptions_EachRowsOwnAdvice_AndNoKnownAllergies()
         Dim browser As New Site
         browser.SignIn()
         Dim adm As New IpAdmission
@@ -76,9 +82,13 @@ Public Class IpSummaryTests
         Assert.Contains("Approved By Dr. alice brown - 02/12/2026 12:00:00 PM", html)
 
         Site.Sql("INSERT INTO PRESC_APPROVAL (OPN_KEY, DO_CODE, EDT_DATE, NEWOREDIT_ITEM, APPROVE, GENERICNAME, MEDICINENAME, ADV_STATUS) VALUES (@p0, @p1, '2026-12-02 12:05', 'N', 'Y', 'metformin', 'glycomet', 2)", adm.OpnKey, adm.Visit.DoCode)
+        Site.Sql("INSERT INTO IP_MEDICINE_REQUEST (OPN_KEY, IP_NO, REQDATE, DO_CODE, GENERICNAME, MEDICINENAME, DOSAGE, ADV_STATUS) VALUES (@p0, @p1, '2026-12-02 11:00', @p2, 'ceftriaxone', 'monocef', 1, 1), (@p0, @p1, '2026-12-02 11:00', @p2, 'pantoprazole', 'pan', 1, 0)", adm.OpnKey, adm.IpNo, adm.Visit.DoCode)
         html = browser.GetPage(adm.Url())
         Assert.Contains("Prescription Approved with Changes", html)
         Assert.Contains("Metformin", html)
+        Assert.Contains("Pantoprazole", html)
+        Assert.Equal(1, Regex.Matches(html, ">Stop</td>").Count)
+        Assert.Contains(">Continue</td>", html)
     End Sub
 
 End Class

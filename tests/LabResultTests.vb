@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 Public Class LabResultTests
 
     ''' <summary>A haemoglobin result with its normal range, sampled on the day, and a chest X-ray report.</summary>
@@ -20,9 +22,12 @@ Public Class LabResultTests
         browser.SignIn()
         Dim visit As New OpVisit
         AddResults(visit.PtNo, "2026-12-01")
+        Site.Sql("INSERT INTO LAB_RESULT (PT_NO, BMC_SLNO, BMC_CNT, PG_CODE, PGC_DESC, TESTGROUPDESC, PD_CODE, PDC_REPTYPE, PDC_PRINT, BMD_DATE, TSN_RESULT) VALUES (@p0, 8, 2, 'HAEM', 'Haematology', 'Complete Blood Count', 'WBC', 'N', 'Total WBC', '2026-12-01 08:15', 7.2)", visit.PtNo)
         Dim html As String = browser.GetPage(visit.Url("&Fdate=01/12/2026&Tdate=01/12/2026"))
         Assert.Contains("LAB RESULT", html)
-        Assert.Contains("Complete Blood Count", html)
+        Assert.Contains("<b>Haematology</b></div><br/><div ><b>Complete Blood Count</b>", html)
+        Assert.Equal(1, Regex.Matches(html, "id='LabTable'").Count)
+        Assert.Contains("Total WBC", html)
         Assert.Contains("<td class='DSTableData'>Haemoglobin</td><td  class='DSTableData FB'>13.4</td><td class='DSTableData'>12-15.5</td>", html)
         Assert.Contains("RADIOLOGY RESULT", html)
         Assert.Contains("<b>Chest X-Ray PA</b> 01/12/2026</div><div><p>No active lung lesion.</p>", html)
@@ -44,7 +49,7 @@ Public Class LabResultTests
     End Sub
 
     <Fact>
-    Public Sub ReportTypes_RtfFreeFormMicrobiologyAndFormattedFile()
+    Public Sub ReportTypes_RtfFreeFormMicrobiologyFormattedAndHistopathology()
         Dim browser As New Site
         browser.SignIn()
         Dim visit As New OpVisit
@@ -56,7 +61,10 @@ Public Class LabResultTests
         Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), Site.NewKey("lab"))
         IO.Directory.CreateDirectory(folder)
         IO.File.WriteAllText(IO.Path.Combine(folder, "bm.html"), "<div>Cellular marrow with trilineage haematopoiesis.</div>")
-        Site.Sql("INSERT INTO LAB_FORMATTED VALUES (@p0, 1, 'Y', 'bm.html', @p1, 'Y', NULL)", slno, folder)
+        Site.Sql("INSERT INTO LAB_FORMATTED VALUES (@p0, 1, 'Y', 'bm.html', @p1, 'Y', NULL), (@p0, 1, 'N', NULL, NULL, 'Y', '<div>Iron stores adequate.</div>')", slno, folder)
+        slno = AddSample(visit.PtNo, "H", "Excision Biopsy")
+        Site.Sql("INSERT INTO LAB_HISTOPATHOLOGY (BMC_SLNO, BMC_CNT, TSC_MAIN_PDCODESUB, HPC_SPECIMEN, HPC_MICROSCOPIC) VALUES (@p0, 1, 'PDH', 'S-101', 'Benign fibroadenoma')", slno)
+        Site.Sql("INSERT INTO LAB_RESULT (PT_NO, BMC_SLNO, BMC_CNT, PG_CODE, PGC_DESC, PD_CODE, PDC_REPTYPE, PDC_PRINT, BMD_DATE) VALUES (@p0, 9, 1, 'HZ', 'Cytology', 'PDZ', 'H', 'Pap Smear', '2026-12-01 08:00')", visit.PtNo)
 
         Dim html As String = browser.GetPage(visit.Url("&Fdate=01/12/2026&Tdate=01/12/2026"))
         Assert.Contains("Normocytic normochromic cells.<br/>Platelets adequate.", html)
@@ -65,6 +73,8 @@ Public Class LabResultTests
         Assert.Contains("Amikacin </td><td class='DSTableData'>S</td>", html)
         Assert.Contains("Ampicillin </td><td class='DSTableData'>R</td>", html)
         Assert.Contains("<div class='selectdashBoard'>Cellular marrow with trilineage haematopoiesis.</div>", html)
+        Assert.Contains("<div class='selectdashBoard'>Iron stores adequate.</div>", html)
+        Assert.Equal(1, Regex.Matches(html, "Benign fibroadenoma").Count)
     End Sub
 
     <Fact>

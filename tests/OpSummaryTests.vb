@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 Public Class OpSummaryTests
 
     ''' <summary>A visit with complaints, a diagnosis, a multiple-frequency prescription, an allergy and vitals.</summary>
@@ -39,6 +41,7 @@ Public Class OpSummaryTests
         Dim visit As OpVisit = FullVisit()
         Dim pdf As Byte() = browser.GetBytesWithPdfTemplate(visit.Url(), "html/TreatmentSlip.html")
         Assert.Equal("application/pdf", browser.LastContentType)
+        Assert.EndsWith("%%EOF", System.Text.Encoding.ASCII.GetString(pdf).TrimEnd())
         Dim text As String = Site.PdfText(pdf)
         Assert.Contains("John Smith", text)
         Assert.Contains("Angina pectoris", text)
@@ -61,13 +64,30 @@ Public Class OpSummaryTests
         Assert.Contains("window.print();", browser.GetPage(visit.Url("&ExtPrint=Y")))
 
         Site.Sql("UPDATE DOCTOR SET DOC_SIGNATURE = @p0 WHERE DO_CODE = @p1", IO.File.ReadAllBytes(IO.Path.Combine(Site.SiteRoot, "img", "print.png")), visit.DoCode)
-        Assert.Contains("<span> <img src='data:image//png;base64,", browser.GetPage(visit.Url()))
+        Assert.Contains("<span> <img src='data:image/png;base64,", browser.GetPage(visit.Url()))
 
         Site.Sql("UPDATE DOCTOR_SETTINGS SET HideTreatmentSummHospitalHead = 'Y', HideTreatmentSummDrHead = 'Y', DefaultDocLabel = 'Consultant' WHERE DO_CODE = @p0", visit.DoCode)
         html = browser.GetPage(visit.Url())
         Assert.Contains("style=""opacity:0;""", html)
         Assert.DoesNotContain("divDeptDrs", html)
         Assert.Contains("<td>Consultant</td>", html)
+    End Sub
+
+    <Fact>
+    Public Sub Dialysis_EachRequestWithItsUnsetRatesAndThePatientsComorbidities()
+        Dim browser As New Site
+        browser.SignIn()
+        Dim visit As New OpVisit
+        Dim cbc As String = Site.NewKey("C")
+        Site.Sql("INSERT INTO DIALYSIS_PRESCRIPTION (OPN_KEY, DPN_DRYWEIGHT, PRN_DOSAGE, PRN_INFUICION) VALUES (@p0, '62', NULL, 5), (@p0, '61', 0, NULL)", visit.OpnKey)
+        Site.Sql("INSERT INTO COMMORBIDITY VALUES (@p0, 'Diabetes mellitus')", cbc)
+        Site.Sql("INSERT INTO PATIENT_COMMORBIDITY VALUES (@p0, @p1)", visit.PtNo, cbc)
+        Dim html As String = browser.GetPage(visit.Url())
+        Assert.Equal(2, Regex.Matches(html, "Dialysis Request Details").Count)
+        Assert.Contains("62&nbspKg", html)
+        Assert.Contains("61&nbspKg", html)
+        Assert.Contains("5&nbspml/hour", html)
+        Assert.Equal(2, Regex.Matches(html, "Diabetes mellitus&nbsp:").Count)
     End Sub
 
     <Fact>

@@ -13,13 +13,19 @@ Public Class PortalTests
         Return visit.Url("&Page=APIResultPreview&HoCode=" & hoCode & "&Session=" & sig)
     End Function
 
-    <Fact>
-    Public Sub Preview_WithAValidSignature_ShowsTheSummaryWithoutSignIn()
-        Dim visit As New OpVisit
+    ''' <summary>A hospital whose portal settings name a portal user.</summary>
+    Private Shared Function PortalHospital() As String
         Dim hoCode As String = Site.NewKey("H")
         Dim userCode As String = Site.NewKey("U")
         Site.Sql("INSERT INTO USERS (US_CODE, USC_NAME, HO_CODE) VALUES (@p0, 'portal user', @p1)", userCode, hoCode)
         Site.Sql("INSERT INTO PORTAL_SETTINGS VALUES (@p0, @p1)", hoCode, userCode)
+        Return hoCode
+    End Function
+
+    <Fact>
+    Public Sub Preview_WithAValidSignature_ShowsTheSummaryWithoutSignIn()
+        Dim visit As New OpVisit
+        Dim hoCode As String = PortalHospital()
         Site.Sql("INSERT INTO DIAGNOSIS VALUES (@p0, @p1, 'J45', 'Asthma', 1, 0)", visit.OpnKey, visit.PtNo)
         Dim browser As New Site
         Dim html As String = browser.GetPage(PreviewUrl(visit, hoCode, Signature(visit)))
@@ -31,7 +37,7 @@ Public Class PortalTests
     End Sub
 
     <Fact>
-    Public Sub Preview_IsRefusedForAnAlteredSignatureOrAHospitalWithoutPortalSettings()
+    Public Sub Preview_IsRefusedForAnAlteredSignatureAnotherPatientOrAHospitalWithoutPortalSettings()
         Dim visit As New OpVisit
         Site.Sql("INSERT INTO DIAGNOSIS VALUES (@p0, @p1, 'J45', 'Asthma', 1, 0)", visit.OpnKey, visit.PtNo)
         Dim browser As New Site
@@ -40,6 +46,12 @@ Public Class PortalTests
         Assert.Contains("$('form').hide();", html)
         Assert.DoesNotContain("Asthma", html)
         Assert.Contains("APIResultPreview: Authentication failed", Site.LogText())
+
+        Dim hoCode As String = PortalHospital()
+        Dim other As New OpVisit("jane doe")
+        html = browser.GetPage(PreviewUrl(visit, hoCode, Signature(visit)).Replace("PT_NO=" & visit.PtNo, "PT_NO=" & other.PtNo))
+        Assert.StartsWith("Authentication failed", html)
+        Assert.DoesNotContain("Jane Doe", html)
 
         html = browser.GetPage(PreviewUrl(visit, Site.NewKey("H"), Signature(visit)))
         Assert.Contains("$('form').hide();", html)

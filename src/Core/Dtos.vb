@@ -1,6 +1,8 @@
 Namespace Cylaza.Sysatro.CAS.Core
 
     Public Class OpConsultDto
+        Public Property PatientNo As String = ""
+        Public Property VisitNo As String = ""
         Public Property DoctorCode As String = ""
         Public Property VisitDateTime As Date
         Public Property VisitDate As Date

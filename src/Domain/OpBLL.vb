@@ -4,7 +4,7 @@ Namespace Cylaza.Sysatro.CAS.Domain
         Inherits BLLBase
 
         Public Function GetOpConsultation(ByVal opnKey As Object) As OpConsultDto
-            Return Db.GetDto(Of OpConsultDto)("SELECT A.*, A.VisitDateTime::date AS VisitDate FROM OP_CONSULT A WHERE A.OPN_KEY = @p0", Key(opnKey))
+            Return Db.GetDto(Of OpConsultDto)("SELECT A.*, A.VisitDateTime::date AS VisitDate, A.PT_NO AS PatientNo, A.VISIT_NO AS VisitNo FROM OP_CONSULT A WHERE A.OPN_KEY = @p0", Key(opnKey))
         End Function
 
         ''' <summary>The patient's outpatient visits, oldest first.</summary>
