@@ -339,7 +339,7 @@ Partial Class EMR_TeatmentSummaryPrint
                     OPfc.PatientDescription = "NS_IPCaseSheet"
                     OPfc.PatientFileName = sfilename
                     OPfc.PatientFileType = "Document"
-                    OPfc.PatientFileSize = Math.Round(Val(fileSize) / 1024, 0).ToString
+                    OPfc.PatientFileSize = Math.Round(fileSize / 1024, 0).ToString
                     OPfc.UserCode = Session("UserCode")
                     OPfc.IpNo = Request("IpNo")
                     OPfc.ftpFileName = sfilename
