@@ -21,10 +21,10 @@ Partial Class EMR_TeatmentSummaryPrint
         End If
         NIXString = strAdd
     End Function
-    Private Function Categorize(ByVal prevGoup As String, ByVal newGoup As String, ByVal PGDesc As String, ByVal dDate As String, ByVal PDDesc As String) As String
+    Private Function Categorize(ByVal prevGroup As String, ByVal newGroup As String, ByVal PGDesc As String, ByVal dDate As String, ByVal PDDesc As String) As String
         Dim ReturnStr As String = ""
         Dim cmnFun As New ClassDbFunctions
-        If prevGoup <> newGoup Then
+        If prevGroup <> newGroup Then
             ReturnStr = "<div  >" & PGDesc & "</div><br/>"
         End If
         ReturnStr = ReturnStr & "<div >" & PDDesc & "</div><br/>"
@@ -170,14 +170,7 @@ Partial Class EMR_TeatmentSummaryPrint
             Dim dt As New DataTable
             Dim doc As New Document(PageSize.A4, 30, 30, 50, 70)
             Dim CL_GenFunc As New GenFunction
-            Dim strHtml As String = ""
-            Dim INSBll As New InsuranceBLL
-            Dim PTBll As New PatientBLL
-            Dim CL_HospitalBLL As New HospitalBLL
-            Dim dtInsurance As New DataTable
-            Dim strAddInfo As String = ""
             Dim objInPatientBll As New InPatientBLL
-            Dim strTemplate As String = ""
             Dim dtPatient As New DataTable
             Dim objDrBll As New DoctorBLL
 
@@ -191,7 +184,6 @@ Partial Class EMR_TeatmentSummaryPrint
 
             Dim pdfStream As New FileStream(pdfPath, FileMode.Create)
             Dim writer As PdfWriter = PdfWriter.GetInstance(doc, pdfStream)
-            Dim myEncoding As New System.Text.UTF8Encoding
 
             Dim openPassword As String = Request("pt_no")
             writer.SetEncryption(False, openPassword, "owner", PdfWriter.ALLOW_PRINTING)
@@ -204,21 +196,17 @@ Partial Class EMR_TeatmentSummaryPrint
             doc.AddSubject("Summary Test Print")
             doc.AddTitle("Tratment Summary Print Formats")
 
-            Dim ftr As New PDFFooter
 
             Dim printdata = ""
-            Dim headername = ""
-            Dim PatientName = ""
 
-            Dim count As Integer = 0
-            Dim LinkedButton As New System.Web.UI.WebControls.Literal
+            Dim printLiteral As New System.Web.UI.WebControls.Literal
             Dim folderPath As String
 
             folderPath = Server.MapPath("~") & "\Html\"
-            Dim fioptable As IO.FileInfo = New IO.FileInfo(folderPath & "IpTreatmentSummary.html")
-            Dim readertable1 As IO.StreamReader = fioptable.OpenText()
-            printdata = Server.HtmlDecode(readertable1.ReadToEnd)
-            readertable1.Close()
+            Dim templateFile As IO.FileInfo = New IO.FileInfo(folderPath & "IpTreatmentSummary.html")
+            Dim templateReader As IO.StreamReader = templateFile.OpenText()
+            printdata = Server.HtmlDecode(templateReader.ReadToEnd)
+            templateReader.Close()
             If Request("printfrom") = "IP" Then
                 printdata = printdata.Replace("[Head]", "Progress Notes Summary")
             Else
@@ -239,7 +227,6 @@ Partial Class EMR_TeatmentSummaryPrint
             If dtPatient.Rows.Count > 0 Then
             End If
 
-            Dim dtdetails As New DataTable
             Dim tblHtml As String = ""
             tblHtml = GenarateIpPatientInfo()
 
@@ -247,17 +234,15 @@ Partial Class EMR_TeatmentSummaryPrint
 
             printdata = printdata.Replace("[DETAILS]", IPTreatmentSummary(Request("pt_no"), Request("do_code"), Request("opn_key"), HasPrintCapital))
 
-            LinkedButton.Text = printdata.ToString
-            count = 1
+            printLiteral.Text = printdata.ToString
 
-            LinkedButton.Text = LinkedButton.Text.Replace("../img/", System.Web.HttpContext.Current.Server.MapPath("~") + "/img/")
-            LinkedButton.Text = LinkedButton.Text.Replace("<article>", "")
-            LinkedButton.Text = LinkedButton.Text.Replace("</article>", "<br/>")
+            printLiteral.Text = printLiteral.Text.Replace("../img/", System.Web.HttpContext.Current.Server.MapPath("~") + "/img/")
+            printLiteral.Text = printLiteral.Text.Replace("<article>", "")
+            printLiteral.Text = printLiteral.Text.Replace("</article>", "<br/>")
             Dim sw As StringWriter = New StringWriter()
             Dim hw As HtmlTextWriter = New HtmlTextWriter(sw)
 
-            LinkedButton.RenderControl(hw)
-            Dim sr As StringReader = New StringReader(sw.ToString())
+            printLiteral.RenderControl(hw)
 
 
             Dim cssResolver As New iTextSharp.tool.xml.css.StyleAttrCSSResolver()
@@ -297,17 +282,17 @@ Partial Class EMR_TeatmentSummaryPrint
         End Try
     End Sub
     Private Function PdfUpload(ByVal FileName As String, ByVal sfilename As String) As Boolean
-        Dim objpftp As New SettingsBLL
-        Dim _htldto As New HospitalSettingsDto
-        _htldto = objpftp.GetHospitalSettings()
+        Dim objSettingsBLL As New SettingsBLL
+        Dim objHospitalSettings As New HospitalSettingsDto
+        objHospitalSettings = objSettingsBLL.GetHospitalSettings()
         Dim folderdate As DateTime
         Dim ptfilefolder As String
-        Dim ptfilename = ""
+        Dim ptftppath = ""
         Dim ptftpusername = ""
         Dim ptftppassword = ""
         Dim foldr_name = ""
-        Dim ObjPfc As New PatientFileBLL
-        Dim OPfc As New PatientFileDto
+        Dim objPatientFileBLL As New PatientFileBLL
+        Dim objPatientFile As New PatientFileDto
         Dim cFun As New ClassDbFunctions
         Try
             ptfilefolder = System.Configuration.ConfigurationManager.AppSettings("PatientFileFolder")
@@ -321,29 +306,29 @@ Partial Class EMR_TeatmentSummaryPrint
                 End If
             End If
 
-            ptfilename = _htldto.FtpImagePath
-            ptftpusername = _htldto.FtpUserName
-            ptftppassword = _htldto.FtpPassword
+            ptftppath = objHospitalSettings.FtpImagePath
+            ptftpusername = objHospitalSettings.FtpUserName
+            ptftppassword = objHospitalSettings.FtpPassword
 
             foldr_name = ptfilefolder & Request("pt_no") & "/" & "NS_IPCaseSheet" & "/"
 
-            If FolderCreate(foldr_name, ptftpusername, ptftppassword, ptfilename, ptfilefolder & Request("pt_no") & "/") = True Then
-                If UploadFile(FileName, ptfilename & "/" & foldr_name & sfilename, _htldto.FtpUserName, _htldto.FtpPassword) = True Then
+            If FolderCreate(foldr_name, ptftpusername, ptftppassword, ptftppath, ptfilefolder & Request("pt_no") & "/") = True Then
+                If UploadFile(FileName, ptftppath & "/" & foldr_name & sfilename, objHospitalSettings.FtpUserName, objHospitalSettings.FtpPassword) = True Then
                     Dim fileSize As Long = New FileInfo(FileName).Length
                     File.Delete(FileName)
 
-                    OPfc.DocCode = Request("DOCODE")
+                    objPatientFile.DocCode = Request("DOCODE")
                     cFun.ConvertToDate(Date.Today, folderdate, "dd/MM/yyyy")
-                    OPfc.DocumentDate = folderdate
-                    OPfc.PtNo = Request("PT_NO")
-                    OPfc.PatientDescription = "NS_IPCaseSheet"
-                    OPfc.PatientFileName = sfilename
-                    OPfc.PatientFileType = "Document"
-                    OPfc.PatientFileSize = Math.Round(fileSize / 1024, 0).ToString
-                    OPfc.UserCode = Session("UserCode")
-                    OPfc.IpNo = Request("IpNo")
-                    OPfc.ftpFileName = sfilename
-                    Call ObjPfc.SaveNSCaseSheet(OPfc)
+                    objPatientFile.DocumentDate = folderdate
+                    objPatientFile.PtNo = Request("PT_NO")
+                    objPatientFile.PatientDescription = "NS_IPCaseSheet"
+                    objPatientFile.PatientFileName = sfilename
+                    objPatientFile.PatientFileType = "Document"
+                    objPatientFile.PatientFileSize = Math.Round(fileSize / 1024, 0).ToString
+                    objPatientFile.UserCode = Session("UserCode")
+                    objPatientFile.IpNo = Request("IpNo")
+                    objPatientFile.ftpFileName = sfilename
+                    Call objPatientFileBLL.SaveNSCaseSheet(objPatientFile)
                 End If
             End If
             Return True
@@ -366,7 +351,7 @@ Partial Class EMR_TeatmentSummaryPrint
             ftpreq.UsePassive = True
             ftpreq.UseBinary = True
             ftpreq.KeepAlive = False
-            Dim fptresponse As FtpWebResponse
+            Dim uploadResponse As FtpWebResponse
             Dim ftpstream As Stream
             Using sourceStream As New FileStream(SourceFile, FileMode.Open)
                 ReDim readbytes(CInt(sourceStream.Length) - 1)
@@ -378,8 +363,8 @@ Partial Class EMR_TeatmentSummaryPrint
             ftpstream = ftpreq.GetRequestStream()
             ftpstream.Write(readbytes, 0, readbytes.Length)
             ftpstream.Close()
-            fptresponse = ftpreq.GetResponse()
-            fptresponse.Close()
+            uploadResponse = ftpreq.GetResponse()
+            uploadResponse.Close()
             Return True
         Catch ex As WebException
             Dim ftpResponse As FtpWebResponse = ex.Response

@@ -1,10 +1,4 @@
 Imports iTextSharp.text
-Imports iTextSharp.text.pdf
-
-''' <summary>Page footer of the case sheet PDF; the handler creates it.</summary>
-Public Class PDFFooter
-    Inherits PdfPageEventHelper
-End Class
 
 ''' <summary>Gives the PDF the image of an img tag: a data: URI's bytes or the file that src names.</summary>
 Public Class CustomImageTagProcessor
