@@ -14,22 +14,17 @@ Partial Class EMR_TeatmentSummaryPrint
 
 
     Private Sub LoadTreatmentSummary(Optional Mode As String = "")
-        Dim objIns As New InsuranceBLL
         Dim objpat As New PatientBLL
-        Dim objHospital As New HospitalBLL
         Dim dtPat As New DataTable
         Dim BCriteria As New Criteria
         Dim FormatedData As String = ""
-        Dim strDocName As String = ""
-        Dim objDoctor As New DoctorDto
         Dim DoctorListD As List(Of DoctorDto) = New List(Of DoctorDto)
-        Dim dtDoc As New DataTable
         Dim DoBLL As New DoctorBLL
         Dim objSettings As New SettingsBLL
         Dim _func As New GenFunction
         Dim PrintType As String = "N"
         Dim objDoc As New DoctorSettingsDto
-        Dim hspstngs As New HospitalSettingsDto
+        Dim objHospSettings As New HospitalSettingsDto
         Try
 
             spTitle.InnerText = ""
@@ -123,10 +118,8 @@ Partial Class EMR_TeatmentSummaryPrint
                                 If IsValidImage(imageData) Then
 
 
-                                    Dim ms As New MemoryStream(imageData)
-                                    Dim imgDocSignq As New HtmlImage()
-                                    Dim imgdatasignq As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
-                                    FormatedData = FormatedData.Replace("[Sign]", "<span> <img src='" & imgdatasignq & "' alt=''/></span>")
+                                    Dim imgDataSign As String = "data:image/png;base64," & Convert.ToBase64String(imageData)
+                                    FormatedData = FormatedData.Replace("[Sign]", "<span> <img src='" & imgDataSign & "' alt=''/></span>")
                                 End If
                             End If
                         End If
@@ -162,14 +155,14 @@ Partial Class EMR_TeatmentSummaryPrint
                     GetDepartmentDoctors(FormatedData, DoctorListD(0).DoCode, objDoc.DrConsultType)
                 End If
                 FormatedData = FormatedData.Replace("[Doctor Label]", DocLabel)
-                hspstngs = objSettings.GetHospitalSettings()
-                If hspstngs.EmergencyPhoneNumber <> "" Then
-                    FormatedData = FormatedData.Replace("[EmergencyNo]", hspstngs.EmergencyPhoneNumber)
+                objHospSettings = objSettings.GetHospitalSettings()
+                If objHospSettings.EmergencyPhoneNumber <> "" Then
+                    FormatedData = FormatedData.Replace("[EmergencyNo]", objHospSettings.EmergencyPhoneNumber)
                 Else
                     FormatedData = FormatedData.Replace("[EmergencyNo]", "")
                 End If
-                If hspstngs.HospitalSlogan <> "" Then
-                    FormatedData = FormatedData.Replace("[Slogan]", hspstngs.HospitalSlogan)
+                If objHospSettings.HospitalSlogan <> "" Then
+                    FormatedData = FormatedData.Replace("[Slogan]", objHospSettings.HospitalSlogan)
                 Else
                     FormatedData = FormatedData.Replace("[Slogan]", "")
                 End If
@@ -222,13 +215,11 @@ Partial Class EMR_TeatmentSummaryPrint
             Else
                 FormatedData = FormatedData.Replace("[MLC]", "")
             End If
-            Dim stringWrite As New StringWriter()
-            Dim htmlWrite As New HtmlTextWriter(stringWrite)
 
+            Dim sRadiologyResult As String = ""
+            Dim sLabResult As String = ""
             Dim sTreatmentSummary As String = ""
-            Dim sCCHistory As String = ""
-            Dim sExaminationSummary As String = ""
-            sExaminationSummary = LoadTreatment_Summary(Request.Item("PT_NO"), Request.Item("DoCode"), Request.Item("opn_key"), Request.Item("VisitNo"), Request.Item("MultiVitals"))
+            sTreatmentSummary = LoadTreatment_Summary(Request.Item("PT_NO"), Request.Item("DoCode"), Request.Item("opn_key"), Request.Item("VisitNo"), Request.Item("MultiVitals"))
 
             Dim sMedicationHistory As String = ""
             If Not String.IsNullOrEmpty(OpDto.MedicationHistory) Then
@@ -241,7 +232,7 @@ Partial Class EMR_TeatmentSummaryPrint
                 sMedicationHistory += "</tr></table>"
             End If
 
-            FormatedData = FormatedData.Replace("[Treatment]", sExaminationSummary + sMedicationHistory)
+            FormatedData = FormatedData.Replace("[Treatment]", sTreatmentSummary + sMedicationHistory)
 
             FormatedData = FormatedData.Replace("[Dynamic]", "")
             FormatedData = FormatedData.Replace("[DynamicPageConsultation]", "")
@@ -252,79 +243,79 @@ Partial Class EMR_TeatmentSummaryPrint
 
 
                 Dim objLab As New LabResultBLL
-                sCCHistory = LoadLabResult(Mode)
-                If sCCHistory <> "" Then
-                    sCCHistory = "<h3 class='PrintSubTitle' >LAB RESULT</h3> <br/>" + sCCHistory
+                sLabResult = LoadLabResult(Mode)
+                If sLabResult <> "" Then
+                    sLabResult = "<h3 class='PrintSubTitle' >LAB RESULT</h3> <br/>" + sLabResult
                     Dim iCnt As Integer = 0
 
                     For iCnt = 0 To 10
-                        Dim sIndex As Integer = sCCHistory.IndexOf("<!DOCTYPE html")
-                        Dim eIndex As Integer = sCCHistory.IndexOf("</title>")
+                        Dim sIndex As Integer = sLabResult.IndexOf("<!DOCTYPE html")
+                        Dim eIndex As Integer = sLabResult.IndexOf("</title>")
                         If sIndex >= 0 And eIndex >= 0 Then
 
-                            sCCHistory = sCCHistory.Remove(sIndex, eIndex - sIndex + 8)
+                            sLabResult = sLabResult.Remove(sIndex, eIndex - sIndex + 8)
 
                         End If
-                        sIndex = sCCHistory.IndexOf("<style")
-                        eIndex = sCCHistory.IndexOf("</style>")
+                        sIndex = sLabResult.IndexOf("<style")
+                        eIndex = sLabResult.IndexOf("</style>")
                         If sIndex >= 0 And eIndex >= 0 Then
 
-                            sCCHistory = sCCHistory.Remove(sIndex, eIndex - sIndex + 8)
+                            sLabResult = sLabResult.Remove(sIndex, eIndex - sIndex + 8)
 
                         End If
-                        sIndex = sCCHistory.IndexOf("<?xml version")
-                        eIndex = sCCHistory.IndexOf("?>")
+                        sIndex = sLabResult.IndexOf("<?xml version")
+                        eIndex = sLabResult.IndexOf("?>")
                         If sIndex >= 0 And eIndex >= 0 Then
 
-                            sCCHistory = sCCHistory.Remove(sIndex, eIndex - sIndex + 2)
+                            sLabResult = sLabResult.Remove(sIndex, eIndex - sIndex + 2)
                         End If
                     Next
 
 
-                    sCCHistory = sCCHistory.Replace("<style>", "")
-                    sCCHistory = sCCHistory.Replace("</style>", "")
-                    sCCHistory = sCCHistory.Replace("<body>", "")
-                    sCCHistory = sCCHistory.Replace("</body>", "")
-                    sCCHistory = sCCHistory.Replace("<head>", "")
-                    sCCHistory = sCCHistory.Replace("</head>", "")
-                    sCCHistory = sCCHistory.Replace("<html>", "")
-                    sCCHistory = sCCHistory.Replace("</html>", "")
+                    sLabResult = sLabResult.Replace("<style>", "")
+                    sLabResult = sLabResult.Replace("</style>", "")
+                    sLabResult = sLabResult.Replace("<body>", "")
+                    sLabResult = sLabResult.Replace("</body>", "")
+                    sLabResult = sLabResult.Replace("<head>", "")
+                    sLabResult = sLabResult.Replace("</head>", "")
+                    sLabResult = sLabResult.Replace("<html>", "")
+                    sLabResult = sLabResult.Replace("</html>", "")
                 End If
-                FormatedData = FormatedData.Replace("[Lab]", sCCHistory)
+                FormatedData = FormatedData.Replace("[Lab]", sLabResult)
 
 
-                sTreatmentSummary = objLab.LoadRadiologyResult(Request.Item("DoCode"), "N", "", Request.Item("Fdate"), Request.Item("Tdate"), Request.Item("callfrom"), Request.Item("BillNo"), "", "", Request.Item("PT_NO"), "", "Y", Request.Item("OsnSlno"), Request.Item("Serial")).ToString().Trim()
-                If sTreatmentSummary <> "" Then
+                sRadiologyResult = objLab.LoadRadiologyResult(Request.Item("DoCode"), "N", "", Request.Item("Fdate"), Request.Item("Tdate"), Request.Item("callfrom"), Request.Item("BillNo"), "", "", Request.Item("PT_NO"), "", "Y", Request.Item("OsnSlno"), Request.Item("Serial")).ToString().Trim()
+                If sRadiologyResult <> "" Then
                     Dim sIndex As Integer = 0
 
-                    sIndex = sTreatmentSummary.IndexOf("<!DOCTYPE html")
-                    Dim eIndex As Integer = sTreatmentSummary.IndexOf("</title>")
+                    sIndex = sRadiologyResult.IndexOf("<!DOCTYPE html")
+                    Dim eIndex As Integer = sRadiologyResult.IndexOf("</title>")
                     If sIndex >= 0 And eIndex >= 0 Then
 
-                        sTreatmentSummary = sTreatmentSummary.Remove(sIndex, eIndex - sIndex + 14)
+                        sRadiologyResult = sRadiologyResult.Remove(sIndex, eIndex - sIndex + 14)
 
                     End If
 
-                    sIndex = sTreatmentSummary.IndexOf("<?xml version")
-                    eIndex = sTreatmentSummary.IndexOf("?>")
+                    sIndex = sRadiologyResult.IndexOf("<?xml version")
+                    eIndex = sRadiologyResult.IndexOf("?>")
                     If sIndex >= 0 And eIndex >= 0 Then
-                        sTreatmentSummary = sTreatmentSummary.Remove(sIndex, eIndex - sIndex + 8)
+                        sRadiologyResult = sRadiologyResult.Remove(sIndex, eIndex - sIndex + 8)
                     End If
 
-                    sTreatmentSummary = sTreatmentSummary.Replace("</body><br /></html>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("</body><br /></html>", "")
 
-                    sTreatmentSummary = sTreatmentSummary.Replace("<style>", "")
-                    sTreatmentSummary = sTreatmentSummary.Replace("</style>", "")
-                    sTreatmentSummary = sTreatmentSummary.Replace("<body>", "")
-                    sTreatmentSummary = sTreatmentSummary.Replace("</body>", "")
-                    sTreatmentSummary = sTreatmentSummary.Replace("<head>", "")
-                    sTreatmentSummary = sTreatmentSummary.Replace("</head>", "")
-                    sTreatmentSummary = sTreatmentSummary.Replace("<html>", "")
-                    sTreatmentSummary = sTreatmentSummary.Replace("</html>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("<style>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("</style>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("<body>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("</body>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("<head>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("</head>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("<html>", "")
+                    sRadiologyResult = sRadiologyResult.Replace("</html>", "")
 
-                    sTreatmentSummary = "<div style='clear:both;'></div><h3 class='PrintSubTitle' >RADIOLOGY RESULT</h3> <br/><div>" + sTreatmentSummary + "</div>"
+                    sRadiologyResult = "<div style='clear:both;'></div><h3 class='PrintSubTitle' >RADIOLOGY RESULT</h3> <br/><div>" + sRadiologyResult + "</div>"
                 End If
-                FormatedData = FormatedData.Replace("[Details]", sTreatmentSummary)
+                FormatedData = FormatedData.Replace("[Details]", sRadiologyResult)
             Else
                 FormatedData = FormatedData.Replace("[Details]", "")
                 FormatedData = FormatedData.Replace("[Lab]", "")
@@ -362,10 +353,10 @@ Partial Class EMR_TeatmentSummaryPrint
 
                 Dim pdfBytes() As Byte = PDFFile.GeneratePdfDocument(True, True)
 
-                Dim m_output As String = PDFFile.ErrorString
-                If Trim(m_output).Length > 0 Then
+                Dim sErrorMsg As String = PDFFile.ErrorString
+                If Trim(sErrorMsg).Length > 0 Then
                     Response.Clear()
-                    _func.AddToLogFile("LoadTreatmentSummary:" + m_output, Nothing, "", "")
+                    _func.AddToLogFile("LoadTreatmentSummary:" + sErrorMsg, Nothing, "", "")
                 Else
                     Response.ContentType = "application/pdf"
                     Response.AddHeader("content-disposition", "inline;filename=" + sFileName)
@@ -391,7 +382,7 @@ Partial Class EMR_TeatmentSummaryPrint
         Dim BCriteria As New Criteria
         Dim objBLL As New DoctorBLL
 
-        Dim dtCond As New DataTable
+        Dim dtDeptDoctors As New DataTable
         Dim _StrBuilder As New System.Text.StringBuilder
         Dim DoctorList As List(Of DoctorDto) = New List(Of DoctorDto)
         Dim DeptDoctor As String = ""
@@ -402,7 +393,7 @@ Partial Class EMR_TeatmentSummaryPrint
         If (Len(Request.Item("SpecWiseDoctors"))) > 0 Then
             Specwisedoctor = Request.Item("SpecWiseDoctors")
         End If
-        dtCond = objBLL.GetDeptDoctors(docode, "", Specwisedoctor)
+        dtDeptDoctors = objBLL.GetDeptDoctors(docode, "", Specwisedoctor)
 
         _StrBuilder.AppendLine("<div id='divDeptDrs' style='width:100%;' >")
         _StrBuilder.AppendLine("<table style='width:100%;float:left;' cellspacing='0' cellpadding='5'>")
@@ -414,25 +405,25 @@ Partial Class EMR_TeatmentSummaryPrint
         _StrBuilder.AppendLine("<tr>")
         _StrBuilder.AppendLine("<td class='clsConsultType'>" & ConsultType & " </td>")
         _StrBuilder.AppendLine("</tr>")
-        _StrBuilder.AppendLine("<tr rowspan='" & dtCond.Select("DO_CODE<>'" & docode & "'", "").Count & "'>")
+        _StrBuilder.AppendLine("<tr rowspan='" & dtDeptDoctors.Select("DO_CODE<>'" & docode & "'", "").Count & "'>")
         _StrBuilder.AppendLine("<td class='clsDrPhone'>" & DoctorList(0).DocPhone & " </td>")
         _StrBuilder.AppendLine("</tr>")
         _StrBuilder.AppendLine("</table>")
         _StrBuilder.AppendLine("</td>")
-        If dtCond.Rows.Count > 0 Then
+        If dtDeptDoctors.Rows.Count > 0 Then
             _StrBuilder.AppendLine("<td valign='top'>")
             _StrBuilder.AppendLine("<table class='ClsDeptDrs' style='width:100%;'>")
-            If dtCond.Rows(0)("MAINDOC_CODE") <> docode Then
-                _StrBuilder.AppendLine("<tr><td><span class='clsDrName'>Dr. " & StrConv(dtCond.Rows(0)("MAINDOC_NAME").ToString(), VbStrConv.ProperCase) & "</span>")
+            If dtDeptDoctors.Rows(0)("MAINDOC_CODE") <> docode Then
+                _StrBuilder.AppendLine("<tr><td><span class='clsDrName'>Dr. " & StrConv(dtDeptDoctors.Rows(0)("MAINDOC_NAME").ToString(), VbStrConv.ProperCase) & "</span>")
 
-                If Not IsDBNull(dtCond.Rows(0)("MAINDOC_QUAL")) Then
-                    _StrBuilder.AppendLine("<span class='spnDocQual'>,  " & dtCond.Rows(0)("MAINDOC_QUAL") & "</span> ")
+                If Not IsDBNull(dtDeptDoctors.Rows(0)("MAINDOC_QUAL")) Then
+                    _StrBuilder.AppendLine("<span class='spnDocQual'>,  " & dtDeptDoctors.Rows(0)("MAINDOC_QUAL") & "</span> ")
                 End If
                 _StrBuilder.AppendLine("</td></tr>")
-                DeptDoctor = dtCond.Rows(0)("MAINDOC_CODE")
+                DeptDoctor = dtDeptDoctors.Rows(0)("MAINDOC_CODE")
             End If
 
-            For Each drow As DataRow In dtCond.Rows
+            For Each drow As DataRow In dtDeptDoctors.Rows
 
                 If drow("DO_CODE") <> docode And DeptDoctor <> drow("DO_CODE") Then
 

@@ -121,51 +121,40 @@ Partial Public Class EMR_TeatmentSummaryPrint
     End Sub
 
     Private Sub LoadTreatmentSummaryIp()
-        Dim BLLInsurance As InsuranceBLL
-        Dim BLLPatient As PatientBLL
-        Dim BLLHospital As HospitalBLL
         Dim mydtPatient As DataTable
         Dim BLLAdmission As InPatientBLL
-        Dim mydtAdmission, mydtDoc As DataTable
-        Dim BillNo As String
-        Dim BLLPatientMedication As DoctorBLL
-        Dim strPrescription As String
-        Dim mydtPrescriptionIP As DataTable
+        Dim mydtDoc As DataTable
+        Dim BLLDoctor As DoctorBLL
+        Dim strPatientInfo As String
         Dim GenFun As GenFunction
         Dim LabBLL As LabResultBLL
         Dim strLabResult As String
         Dim strRadioResult As String
         Dim dtdate As Date
-        Dim ConsultMultipleResult As IPConsultDto
+        Dim objIPConsult As IPConsultDto
         Dim BllConsult As IPConsultBLL
         Try
-            BLLInsurance = New InsuranceBLL
-            BLLPatient = New PatientBLL
-            BLLHospital = New HospitalBLL
             mydtPatient = New DataTable
             Dim strTranslationHtml As String = ""
-            Dim strSearchTemplate As String = ""
             strLabResult = ""
             strRadioResult = ""
             Dim PrintMode As String = ""
             BLLAdmission = New InPatientBLL
-            BillNo = ""
-            mydtAdmission = New DataTable
-            BLLPatientMedication = New DoctorBLL
+            BLLDoctor = New DoctorBLL
             LabBLL = New LabResultBLL
             GenFun = New GenFunction
-            ConsultMultipleResult = New IPConsultDto
+            objIPConsult = New IPConsultDto
             BllConsult = New IPConsultBLL
 
             Dim FilePath As String = Server.MapPath("~") + "\Html\"
             Dim phyFile As System.IO.FileInfo = New System.IO.FileInfo(FilePath & "IpTreatmentSummary.html")
-            Dim strReadr As StreamReader
+            Dim templateReader As StreamReader
 
             Dim PrintPdf As String = "N"
             Dim prescPrintCapital As String = "N"
-            strReadr = phyFile.OpenText()
-            strTranslationHtml = Server.HtmlDecode(strReadr.ReadToEnd)
-            strReadr.Close()
+            templateReader = phyFile.OpenText()
+            strTranslationHtml = Server.HtmlDecode(templateReader.ReadToEnd)
+            templateReader.Close()
 
             If strTranslationHtml.IndexOf("PDFFORMAT") >= 0 Then
                 PrintPdf = "Y"
@@ -186,22 +175,21 @@ Partial Public Class EMR_TeatmentSummaryPrint
             GenFun.HospitalInformation(strTranslationHtml, "")
 
             mydtPatient = BLLAdmission.GetPatientAdmissonsListForPrint(Request("PT_NO"), "")
-            mydtDoc = BLLPatientMedication.GetDatatable("A.DO_CODE = '" & Replace(Request("DoCode"), "'", "''") & "'", "", "", "")
+            mydtDoc = BLLDoctor.GetDatatable("A.DO_CODE = '" & Replace(Request("DoCode"), "'", "''") & "'", "", "", "")
             If mydtPatient.Rows.Count > 0 Then
 
             End If
-            mydtPrescriptionIP = New DataTable()
 
-            strPrescription = ""
+            strPatientInfo = ""
 
-            strPrescription = GenarateIpPatientInfo()
-            strTranslationHtml = strTranslationHtml.Replace("[tableIPPatientInfo]", strPrescription)
+            strPatientInfo = GenarateIpPatientInfo()
+            strTranslationHtml = strTranslationHtml.Replace("[tableIPPatientInfo]", strPatientInfo)
 
             strTranslationHtml = strTranslationHtml.Replace("[DETAILS]", IPTreatmentSummary(Request("pt_no"), Request("do_code"), Request("opn_key"), prescPrintCapital))
-            ConsultMultipleResult = BllConsult.GetIPConsultation(CLng(Request("opn_key")))
+            objIPConsult = BllConsult.GetIPConsultation(CLng(Request("opn_key")))
             Dim strVisitdate As String = ""
 
-            strVisitdate = GenFun.GetDateString(ConsultMultipleResult.VisitDate, "dd/MM/yyyy hh:mm:ss tt")
+            strVisitdate = GenFun.GetDateString(objIPConsult.VisitDate, "dd/MM/yyyy hh:mm:ss tt")
             GenFun.ConvertToDate(strVisitdate, dtdate, "dd/MM/yyyy hh:mm:ss tt")
             Dim fromDate As String = dtdate.ToString("dd/MM/yyyy", CultureInfo.InstalledUICulture)
             Dim ToDate As String = dtdate.ToString("dd/MM/yyyy", CultureInfo.InstalledUICulture)
@@ -218,14 +206,14 @@ Partial Public Class EMR_TeatmentSummaryPrint
             strTranslationHtml = strTranslationHtml.Replace("[RADIOLOGY]", strRadioResult)
             PrintAreaDiv.InnerHtml = strTranslationHtml
             If PrintPdf = "Y" And Not PrintMode = "PR" Then
-                Dim PdfFog As PDFGenerator = New PDFGenerator()
+                Dim pdfGen As PDFGenerator = New PDFGenerator()
                 Dim pdfByteArray() As Byte
                 Dim filename As String
                 Dim ErrorMsg As String
-                PdfFog.SourceHtmlString = strTranslationHtml
+                pdfGen.SourceHtmlString = strTranslationHtml
                 filename = "IPTreatmentsummary_" & Request("pt_no") & ".pdf"
-                pdfByteArray = PdfFog.GeneratePdfDocument(True, True)
-                ErrorMsg = PdfFog.ErrorString
+                pdfByteArray = pdfGen.GeneratePdfDocument(True, True)
+                ErrorMsg = pdfGen.ErrorString
                 If Trim(ErrorMsg).Length > 0 Then
                     Response.Clear()
                     GenFun.AddToLogFile("LoadTreatmentSummaryIp:" & ErrorMsg, Nothing, "", "")

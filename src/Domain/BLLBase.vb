@@ -13,12 +13,6 @@ Namespace Cylaza.Sysatro.CAS.Domain
         End Function
     End Class
 
-    Public Class InsuranceBLL
-    End Class
-
-    Public Class HospitalBLL
-    End Class
-
     Public Class PatientBLL
         Inherits BLLBase
 
