@@ -25,19 +25,10 @@ Partial Class EMR_TeatmentSummaryPrint
     ''' </summary>
     Function LoadVerbalOrder(ptno As String, IP_No As String, docode As String, IPdDate As Date, Optional CallType As String = "") As String
         Dim dtVerbal As DataTable
-        Dim IpdBll As New InPatientBLL
-        Dim dtCustomTemplates As New DataTable
-        Dim dtFilteredTemp As New DataTable
         Dim sHTMLContent As String = ""
         Dim genFun As New GenFunction
-        Dim dt_Details As New DataTable
-        Dim HtmlContent As String = ""
 
-        Dim dtVerbalOrders As New DataTable
         Dim objBll As New IPVerbalOrderBLL
-        Dim i As Integer
-        Dim genfunc As New GenFunction
-        i = 0
         Try
             dtVerbal = objBll.Load_VerbalOrder(docode, 0, IP_No, IPdDate, CallType)
             If dtVerbal.Rows.Count > 0 Then
@@ -100,7 +91,7 @@ Partial Class EMR_TeatmentSummaryPrint
                     Dim Prescription As New DataTable
                     Dim objPrescr As New IPPrescriptionBLL
                     Dim slno As Integer = 0
-                    Dim discontinue As Double = 0
+                    Dim dDosage As Double = 0
                     Dim StatusDisplay As String = ""
 
                     ' Prescriptions load only for a positive order serial. Otherwise the table
@@ -131,16 +122,16 @@ Partial Class EMR_TeatmentSummaryPrint
                                 ' Val reads only the leading number, so "2.5 ml" prints as 2.5 and
                                 ' "ml" prints as 0. A null dosage also prints as 0.
                                 If Not IsDBNull(drPres("Dosage")) Then
-                                    discontinue = Val(drPres("Dosage"))
+                                    dDosage = Val(drPres("Dosage"))
                                 Else
-                                    discontinue = 0
+                                    dDosage = 0
                                 End If
                                 ' A row is struck through only when IMC_STATUS is "N" and
                                 ' ADV_STATUS is not 1.
                                 sHTMLContent += "<tr " & IIf(drPres("IMC_STATUS") = "N", IIf(drPres("ADV_STATUS") = 1, "", "class='DataRow ClsItemStrike'"), "") & ">"
                                 sHTMLContent += "<td class='TableData'>" + slno.ToString + "</td>"
                                 sHTMLContent += "<td class='TableData'>" & HttpUtility.HtmlEncode(StrConv(drPres("GenericName"), vbProperCase)) & " (" & HttpUtility.HtmlEncode(StrConv(drPres("MedicineName"), vbProperCase)) & ")</td>"
-                                sHTMLContent += "<td class='TableData' style='text-align:center'>" & discontinue & " </td>"
+                                sHTMLContent += "<td class='TableData' style='text-align:center'>" & dDosage & " </td>"
                                 sHTMLContent += "<td class='TableData'>" & HttpUtility.HtmlEncode(Convert.ToString(IIf(IsDBNull(drPres("Frequency")), "", drPres("Frequency")))) & "</td>"
                                 sHTMLContent += "<td class='TableData'>" & HttpUtility.HtmlEncode(Convert.ToString(IIf(IsDBNull(drPres("Route")), "", drPres("Route")))) & "</td>"
                                 sHTMLContent += "<td class='TableData' style='text-align:center'>" & HttpUtility.HtmlEncode(Convert.ToString(IIf(IsDBNull(drPres("Period")), "", drPres("Period")))) & " day(s)</td>"
@@ -187,7 +178,7 @@ Partial Class EMR_TeatmentSummaryPrint
                     ' The grouping below depends on this sort. Rows of one PROCNAME must be
                     ' adjacent, with the newest request first inside each group.
                     Dim Dt() As DataRow = dtinvs.Select("", "PROCNAME Asc,ReqDate desc")
-                    Dim sluinvs As Integer = 0
+                    Dim iInvSlno As Integer = 0
                     For Each drinvs As DataRow In Dt
                         ' desc is reset to "" for each verbal order, so the first group of every
                         ' order gets its own heading row.
@@ -209,12 +200,12 @@ Partial Class EMR_TeatmentSummaryPrint
                             sHTMLContent += "<tr><td></td></tr>"
                         End If
                         Dim ReqDate As Date
-                        sluinvs = sluinvs + 1
+                        iInvSlno = iInvSlno + 1
                         sHTMLContent += "<tr>"
-                        sHTMLContent += "<td class='TableData'>" + sluinvs.ToString + "</td>"
+                        sHTMLContent += "<td class='TableData'>" + iInvSlno.ToString + "</td>"
                         ' The request time is parsed with this exact pattern, and only its time
                         ' part is shown.
-                        genfunc.ConvertToDate(drinvs("ReqDate"), ReqDate, "dd/MM/yyyy hh:mm:ss tt")
+                        genFun.ConvertToDate(drinvs("ReqDate"), ReqDate, "dd/MM/yyyy hh:mm:ss tt")
                         sHTMLContent += "<td class='TableData' style='text-align:left;'>" + ReqDate.ToString("hh:mm:ss tt", CultureInfo.InvariantCulture) + "</td>"
                         sHTMLContent += "<td class='TableData' style='text-align:left;'>" & HttpUtility.HtmlEncode(StrConv(drinvs("Description"), vbProperCase)) & "</td>"
                         sHTMLContent += "<td class='TableData' style='word-break:break-word;'>" & HttpUtility.HtmlEncode(Convert.ToString(IIf(IsDBNull(drinvs("Remarks")), "", drinvs("Remarks")))) & "</td>"
