@@ -17,9 +17,9 @@ Partial Class EMR_TeatmentSummaryPrint
         Dim IPConsultDto As Cylaza.Sysatro.CAS.Core.IPConsultDto
         Dim IPConsultBLL As Cylaza.Sysatro.CAS.Domain.IPConsultBLL
         Dim LabResult As New Cylaza.Sysatro.CAS.Domain.LabResultBLL
-        Dim ink As Integer
+        Dim iNormalCount As Integer
         Dim iIT, iO, iV, iRTF, iRE, ifo, iDC, iGr As Integer
-        Dim strSpName As String
+        Dim strGroup As String
         Dim dtVisit, ActFrom, ActTo As Date
         Dim drN() As DataRow
         Dim sampledate As Date
@@ -27,7 +27,7 @@ Partial Class EMR_TeatmentSummaryPrint
         Dim strLabResult As String
 
         Dim objfunction As New ClassDbFunctions
-        Dim PG_CODEscreen As String = ""
+        Dim strPrevGroup As String = ""
 
         rsResult = New DataTable
         rsNormalDesc = New DataTable
@@ -40,8 +40,8 @@ Partial Class EMR_TeatmentSummaryPrint
         IPConsultDto = New Cylaza.Sysatro.CAS.Core.IPConsultDto()
         IPConsultBLL = New Cylaza.Sysatro.CAS.Domain.IPConsultBLL()
 
-        strSpName = ""
-        ink = 1
+        strGroup = ""
+        iNormalCount = 1
         iRE = 0
 
         Dim labData As String = ""
@@ -59,7 +59,6 @@ Partial Class EMR_TeatmentSummaryPrint
             DtOpvisits = New DataTable
             DtOpvisits = opBLL.GetOpVisits(Request("PT_NO"), "", 0)
             If DtOpvisits.Rows.Count > 0 Then
-                Dim obj As GenFunction = New GenFunction
                 If DtOpvisits.Rows.Count = 1 Then
                     d1 = DtOpvisits.Rows(0)("VisitDate")
                     d2 = DtOpvisits.Rows(0)("VisitDate")
@@ -118,17 +117,17 @@ Partial Class EMR_TeatmentSummaryPrint
                         Continue For
                 End Select
 
-                strSpName = rtrSet(iIT)("PG_CODE").ToString
+                strGroup = rtrSet(iIT)("PG_CODE").ToString
                 Select Case rtrSet(iIT)("PDC_REPTYPE")
                     Case "I", "N", "X"
 
-                        If PG_CODEscreen <> strSpName Then
+                        If strPrevGroup <> strGroup Then
                             labData = labData & NIXString(iRE)
                             labData = labData & "<div  ><b>" & rtrSet(iIT)("PGC_DESC") & "</b></div><br/>"
 
                         End If
 
-                        If PG_CODEscreen <> strSpName Or iRE = 0 Then
+                        If strPrevGroup <> strGroup Or iRE = 0 Then
 
                             labData = labData & "<div ><b>" & rtrSet(iIT)("TESTGROUPDESC") & "</b></div>" &
                                 "<div id='LabTable' class='InnTable'>" &
@@ -155,11 +154,11 @@ Partial Class EMR_TeatmentSummaryPrint
                             rsNormalDesc = LabResult.GetNormalValue(rtrSet(iIT)("BMC_SLNO"), "")
                             labData = labData & "<td class='TableData'>"
                             drN = rsNormalDesc.Select("BMC_CNT=" & rtrSet(iIT)("BMC_CNT").ToString(), "", DataViewRowState.CurrentRows)
-                            ink = 1
+                            iNormalCount = 1
                             For iV = 0 To drN.Length - 1
                                 If drN(iV)("PDC_REPTYPE").ToString = "I" Then
 
-                                    If ink >= 2 Then
+                                    If iNormalCount >= 2 Then
                                         labData = labData & " <br/> "
                                     End If
                                     If Trim(drN(iV)("IMM_NORMVAL_DESC").ToString()) <> "" Then
@@ -175,7 +174,7 @@ Partial Class EMR_TeatmentSummaryPrint
                                     ElseIf (drN(iV)("IMM_NORMVAL_from") = 0) And (drN(iV)("IMM_NORMVAL_to") > 0) Then
                                         labData = labData & drN(iV)("IMM_NORMVAL_to")
                                     End If
-                                    ink = ink + 1
+                                    iNormalCount = iNormalCount + 1
                                 End If
                             Next
                             labData = labData & "</td>"
@@ -210,7 +209,6 @@ Partial Class EMR_TeatmentSummaryPrint
                         labData = labData & NIXString(iRE)
 
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         DtSpecimenDetails = LabResult.GetHistopathology(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT")).Select("TSC_MAIN_PDCODESUB='" & rtrSet(iIT)("PD_CODE") & "'")
                         rsGroupHistoProData = New DataTable
@@ -220,7 +218,7 @@ Partial Class EMR_TeatmentSummaryPrint
 
                         For iO = 0 To rsGroupHistoProData.Rows.Count - 1
 
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             htmlCode.Append("<table class='TableData FS11 TableDataHover' width='100%' border='0' cellspacing='0' cellpadding='5' bgcolor='#FFFFFF'>" & "<tbody>")
                             htmlCode.Append("<tr>" & "<td class='TableData'>Specimen#:" & rsGroupHistoProData.Rows(iO)("HPC_SPECIMEN") & "</td>")
@@ -253,10 +251,9 @@ Partial Class EMR_TeatmentSummaryPrint
                         rsGroupMicroData = LabResult.GetMicrobiology(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
 
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsGroupMicroData.Rows.Count > 0 Then
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             htmlCode.Append("<div class='ReportHeader'>Investigation:</div>" & rsGroupMicroData.Rows(0)("MIC_DESC") & "<br/>")
                             htmlCode.Append("<div class='ReportHeader'>Specimen:</div>" & rsGroupMicroData.Rows(0)("SMC_DESC") & "<br/>")
@@ -291,10 +288,9 @@ Partial Class EMR_TeatmentSummaryPrint
                         rsGlucoseTolerance = LabResult.GetGlucoseToleranceTest(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
 
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsGlucoseTolerance.Rows.Count > 0 Then
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
                             sampledate = rsGlucoseTolerance.Rows(0)("BMD_COLL")
                             strsampledate = sampledate.ToString("hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
                             htmlCode.Append("<div class='ReportHeader'>Sample Date:</div>" & objfunction.GetDateString(rsGlucoseTolerance.Rows(0)("BMD_COLL"), "dd/MM/yyyy") & "<br/>")
@@ -326,10 +322,9 @@ Partial Class EMR_TeatmentSummaryPrint
                         labData = labData & NIXString(iRE)
                         rsDifferentialCount = LabResult.GetDifferentialCountResult(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsDifferentialCount.Rows.Count > 0 Then
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
                             htmlCode.Append("<table class='TableData FS11 TableDataHover' width='100%' border='0' cellspacing='0' cellpadding='5' bgcolor='#FFFFFF'>" & "<tbody>")
                             htmlCode.Append("<tr><td class='TableHead' width='10%'  align='right'>Neutro</td>")
                             htmlCode.Append("<td class='TableHead'  width='10%' align='right'>Lymph</td>")
@@ -364,10 +359,9 @@ Partial Class EMR_TeatmentSummaryPrint
                         rsGroupMicroData = LabResult.GetMicrobiology(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
 
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsGroupMicroData.Rows.Count > 0 Then
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             htmlCode.Append("<div class='ReportHeader'>Investigation:</div>" & rsGroupMicroData.Rows(0)("MIC_DESC") & "<br/>")
                             htmlCode.Append("<div class='ReportHeader'>Specimen:</div>" & rsGroupMicroData.Rows(0)("SMC_DESC") & "<br/>")
@@ -394,10 +388,9 @@ Partial Class EMR_TeatmentSummaryPrint
                         rsGroupMicroData = LabResult.GetMicrobiology(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
 
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsGroupMicroData.Rows.Count > 0 Then
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             htmlCode.Append("<div class='ReportHeader'>Investigation:</div>" & rsGroupMicroData.Rows(0)("MIC_DESC") & "<br/>")
                             htmlCode.Append("<div class='ReportHeader'>Specimen:</div>" & rsGroupMicroData.Rows(0)("SMC_DESC") & "<br/>")
@@ -431,11 +424,10 @@ Partial Class EMR_TeatmentSummaryPrint
                         strLabResult = String.Empty
                         rsGroupFreeFormData = LabResult.GetFreeFormResult(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsGroupFreeFormData.Rows.Count > 0 Then
 
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             strLabResult = If(IsDBNull(rsGroupFreeFormData.Rows(0)("FREEFORMRESULT")), "", rsGroupFreeFormData.Rows(0)("FREEFORMRESULT"))
                             strLabResult = ConvertRtfToText(strLabResult, True, True)
@@ -450,11 +442,10 @@ Partial Class EMR_TeatmentSummaryPrint
                         strLabResult = String.Empty
                         rsRTF = LabResult.GetFormatedFormResult(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString, rtrSet(iIT)("pd_code").ToString, rtrSet(iIT)("tsc_pdcodesub").ToString)
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsRTF.Rows.Count > 0 Then
 
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             For ifo = 0 To rsRTF.Rows.Count - 1
                                 strLabResult = String.Empty
@@ -500,10 +491,9 @@ Partial Class EMR_TeatmentSummaryPrint
                         rsRTF = LabResult.GetStoolTestResult(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
 
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsRTF.Rows.Count > 0 Then
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             commaName = commaName + " " + "<table class='TableData FS11 TableDataHover' width='100%' border='0' cellspacing='0' cellpadding='5' bgcolor='#FFFFFF'>" + "<tbody>"
                             commaName = commaName + "   <tr>"
@@ -537,10 +527,9 @@ Partial Class EMR_TeatmentSummaryPrint
                         Dim commaName As String = String.Empty
                         rsRTF = LabResult.GetSemenAnalysis(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsRTF.Rows.Count > 0 Then
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
 
                             htmlCode.Append("<h4 class='TableHead' style='text-align:center;padding-top:5px;padding-bottom:5px;' ><b>Physical Examination</b></h4>")
                             htmlCode.Append("<div class='ReportHeader'>Color:</div>" & rsRTF.Rows(0)("COLOUR") & "<br/>")
@@ -556,7 +545,6 @@ Partial Class EMR_TeatmentSummaryPrint
                             commaName = commaName + "   <td width='25%' class='TableHead' align='right'>First Hr.</td>"
                             commaName = commaName + "   <td width='25%' class='TableHead'align='right'>Secon Hr.</td>"
                             commaName = commaName + "   </tr>"
-                            commaName = commaName
                             commaName = commaName + "   <tr>"
                             commaName = commaName + "   <td width='20%' class='TableData'  >Actively Motile</td>"
                             commaName = commaName & "   <td width='25%' class='TableData' align='right' >" & rsRTF.Rows(0)("ACT_MOTLE_FIRST") & "</td>"
@@ -579,7 +567,6 @@ Partial Class EMR_TeatmentSummaryPrint
                             commaName = commaName + "   <td width='20%' class='TableHead' >Sperm Morphology</td>"
                             commaName = commaName + "   <td width='50%' class='TableHead' colspan='2' align='right'>Referencial Range</td>"
                             commaName = commaName + "   </tr>"
-                            commaName = commaName
 
                             commaName = commaName + "   <tr><td width='20%' class='TableData'  >Normal Forms</td>"
                             commaName = commaName + "   <td width='25%' class='TableData' align='right' ></td>"
@@ -614,7 +601,6 @@ Partial Class EMR_TeatmentSummaryPrint
                             htmlCode.Append("<h4 class='TableHead' style='text-align:center;padding-top:5px;padding-bottom:5px;' ><b>General Microscopic Examination</b></h4>")
                             commaName = ""
                             commaName = commaName + " <table class='TableData FS11 TableDataHover' width='100%' border='0' cellspacing='0' cellpadding='5' bgcolor='#FFFFFF'>" + "<tbody>"
-                            commaName = commaName
 
                             commaName = commaName + "   <tr>"
                             commaName = commaName + "   <td width='20%' class='TableData'  >Pus Cells</td>"
@@ -660,10 +646,9 @@ Partial Class EMR_TeatmentSummaryPrint
                         Dim commaName As String = String.Empty
                         rsRTF = LabResult.GetUrineMicroResult(rtrSet(iIT)("BMC_SLNO"), rtrSet(iIT)("BMC_CNT").ToString)
                         htmlCode.Clear()
-                        htmlCode.Append("")
 
                         If rsRTF.Rows.Count > 0 Then
-                            htmlCode.Append(Categorize(PG_CODEscreen, strSpName, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
+                            htmlCode.Append(Categorize(strPrevGroup, strGroup, rtrSet(iIT)("PGC_DESC"), rtrSet(iIT)("BMD_DATE"), rtrSet(iIT)("PDC_PRINT")))
                             commaName = commaName + " <table class='TableData FS11 TableDataHover' width='100%' border='0' cellspacing='0' cellpadding='5' bgcolor='#FFFFFF'>" + "<tbody>"
                             commaName = commaName + "   <tr>"
 
@@ -692,7 +677,7 @@ Partial Class EMR_TeatmentSummaryPrint
                         labData = labData & htmlCode.ToString()
 
                 End Select
-                PG_CODEscreen = rtrSet(iIT)("PG_CODE")
+                strPrevGroup = rtrSet(iIT)("PG_CODE")
             Next
             labData = labData & NIXString(iRE)
         End If
