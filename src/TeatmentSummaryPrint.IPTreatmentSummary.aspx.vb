@@ -19,16 +19,14 @@ Partial Public Class EMR_TeatmentSummaryPrint
         Dim genFunc = New GenFunction
 
         Dim bIsPrescriptionHideEnabled As Boolean = False
-        Dim emrItemBLL As New EMRItemBLL()
         Dim sEMRIPString As String
         Dim dt As New DataTable()
         Dim sb As New System.Text.StringBuilder()
-        Dim sb_subHead As New System.Text.StringBuilder()
         Dim ipConsultDto As New IPConsultDto()
         Dim ipConsultBLL As New IPConsultBLL()
         Dim hospitalsettingDto As New HospitalSettingsDto()
         Dim ObjSettingBLL As New SettingsBLL()
-        Dim drForFr1 As DataRow
+        Dim drDiagnosis As DataRow
         Dim objDoctor As New DoctorBLL()
         Dim dtDoctor As New DataTable()
         Dim doctorSettingsDto As New DoctorSettingsDto()
@@ -54,9 +52,9 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 sb.AppendLine("<div  class='LGShadow RoundsHead' width='100%'><span style='display:inline-block;width:12%;'>Rounds Date</span>:<span style='display:inline-block;width:12%;'>" & Format(ipConsultDto.VisitDate, "dd/MM/yyyy") & "</span><span style='margin-left:5px;display:inline-block;'>    " & dtDoctor.Rows(0)("SalutAlias").ToString & ". " & dtDoctor.Rows(0)("DocName").ToString & "</span>")
                 sb.AppendLine("</div>")
 
-                Dim ipDiagBill As New IpDiagnosisBLL()
+                Dim ipDiagBLL As New IpDiagnosisBLL()
                 Dim bsecondaryadded As Boolean = False
-                dt = ipDiagBill.LoadDiagnosis(sPatientNo, CLng(sOpnKey), Nothing, "", "", "DESC")
+                dt = ipDiagBLL.LoadDiagnosis(sPatientNo, CLng(sOpnKey), Nothing, "", "", "DESC")
                 Dim iDiaSlno As Integer = 0
                 If Request("CallFrom") <> "" AndAlso Request("CallFrom") = "PR" Then
                     If Not (dt Is Nothing) AndAlso dt.Rows.Count > 0 Then
@@ -134,15 +132,15 @@ Partial Public Class EMR_TeatmentSummaryPrint
                         Dim bisPrimaryDiagnosisAdded As Boolean = False
 
 
-                        For Each drForFr1 In dt.Select("", "ICD_LEVEL")
+                        For Each drDiagnosis In dt.Select("", "ICD_LEVEL")
 
-                            If drForFr1("ICD_LEVEL") = 2 And bsecondaryadded = False Then
+                            If drDiagnosis("ICD_LEVEL") = 2 And bsecondaryadded = False Then
                                 bsecondaryadded = True
 
                                 sb.AppendLine("<div class='SubText'> Secondary Diagnosis </div><br />")
 
 
-                            ElseIf drForFr1("ICD_LEVEL") = 1 Then
+                            ElseIf drDiagnosis("ICD_LEVEL") = 1 Then
 
                                 If bisPrimaryDiagnosisAdded = False Then
                                     sb.AppendLine("<div class='SubText'> Principal Diagnosis </div><br />")
@@ -154,10 +152,10 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
 
                             sb.AppendLine("<div class='divArticle' >")
-                            If Not IsDBNull(drForFr1("ICD_TYPE")) AndAlso drForFr1("ICD_TYPE") = 1 Then
+                            If Not IsDBNull(drDiagnosis("ICD_TYPE")) AndAlso drDiagnosis("ICD_TYPE") = 1 Then
                                 sb.AppendLine("? ")
                             End If
-                            sb.AppendLine(drForFr1("ICD_CODE") & " - " & drForFr1("ICD_DESC") & " </div>")
+                            sb.AppendLine(drDiagnosis("ICD_CODE") & " - " & drDiagnosis("ICD_DESC") & " </div>")
 
 
                         Next
@@ -187,15 +185,15 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 Dim AllergiesBLL As New Domain.AllergiesBLL
                 Dim drAllergy As DataRow
                 Dim iAlgySlno As Integer
-                Dim dtFoodAllery As New DataTable
-                Dim dtOtherAlergies As New DataTable
+                Dim dtNonDrugAllergies As New DataTable
+                Dim dtAllAllergies As New DataTable
 
                 dt = AllergiesBLL.RetrieveAsDt(sPatientNo, 50, "D")
-                dtFoodAllery = AllergiesBLL.RetrieveAsDt(sPatientNo, 50, "X")
+                dtNonDrugAllergies = AllergiesBLL.RetrieveAsDt(sPatientNo, 50, "X")
 
-                dtOtherAlergies = AllergiesBLL.RetrieveAsDt(Request("PT_No"), 50, "")
+                dtAllAllergies = AllergiesBLL.RetrieveAsDt(Request("PT_No"), 50, "")
 
-                If ((Not (dt Is Nothing) AndAlso dt.Rows.Count > 0) Or dtFoodAllery.Rows.Count Or (dtOtherAlergies.Rows.Count > 0)) Then
+                If ((Not (dt Is Nothing) AndAlso dt.Rows.Count > 0) Or dtNonDrugAllergies.Rows.Count Or (dtAllAllergies.Rows.Count > 0)) Then
 
                     sb.AppendLine("<div class='TSDashBoard W98 LGBorder LGShadow '>")
                     sb.AppendLine("<h4 style='background-color: orange;'>Allergies </h4>")
@@ -205,9 +203,9 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 If dt.Rows.Count > 0 Then
                     sb.AppendLine("<div class='SubText'> Drug Allergies </div><br />")
                 End If
-                If dtOtherAlergies.Rows.Count > 0 Then
-                    If IsDBNull(dtOtherAlergies.Rows(0)("ALLERGYTYPE")) Then
-                        If dtOtherAlergies.Rows(0)("OtherAllergy") = "NKA" Then
+                If dtAllAllergies.Rows.Count > 0 Then
+                    If IsDBNull(dtAllAllergies.Rows(0)("ALLERGYTYPE")) Then
+                        If dtAllAllergies.Rows(0)("OtherAllergy") = "NKA" Then
                             sb.AppendLine("<div class='divArticle' >No Known Allergies</div>")
                         End If
                     End If
@@ -220,7 +218,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 Next
 
                 iAlgySlno = 1
-                For Each drAllergy In dtFoodAllery.Rows
+                For Each drAllergy In dtNonDrugAllergies.Rows
                     If drAllergy("ALLERGYTYPE") = "E" Then
 
                         If iAlgySlno = 1 Then
@@ -234,7 +232,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
 
                 iAlgySlno = 1
-                For Each drAllergy In dtFoodAllery.Rows
+                For Each drAllergy In dtNonDrugAllergies.Rows
                     If drAllergy("ALLERGYTYPE") = "F" Then
 
                         If iAlgySlno = 1 Then
@@ -247,7 +245,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 Next
 
                 iAlgySlno = 1
-                For Each drAllergy In dtFoodAllery.Rows
+                For Each drAllergy In dtNonDrugAllergies.Rows
                     If drAllergy("ALLERGYTYPE") = "P" Then
 
                         If iAlgySlno = 1 Then
@@ -261,7 +259,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
 
                 iAlgySlno = 1
-                For Each drAllergy In dtFoodAllery.Rows
+                For Each drAllergy In dtNonDrugAllergies.Rows
                     If drAllergy("ALLERGYTYPE") = "S" Then
 
                         If iAlgySlno = 1 Then
@@ -276,7 +274,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 Next
 
                 iAlgySlno = 1
-                For Each drAllergy In dtFoodAllery.Rows
+                For Each drAllergy In dtNonDrugAllergies.Rows
                     If drAllergy("ALLERGYTYPE") = "O" Then
 
                         If iAlgySlno = 1 Then
@@ -288,7 +286,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                     End If
                 Next
 
-                If dt.Rows.Count > 0 Or dtFoodAllery.Rows.Count > 0 Or dtOtherAlergies.Rows.Count > 0 Then
+                If dt.Rows.Count > 0 Or dtNonDrugAllergies.Rows.Count > 0 Or dtAllAllergies.Rows.Count > 0 Then
                     sb.AppendLine("</div>")
                     sb.AppendLine("</div>")
                 End If
@@ -298,7 +296,6 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 Dim ipDynamicPageDisplayBLL As New EMRIPDynamicPageDisplayBLL
                 Dim sCareUserCode As String = ""
 
-                Dim strMode = ""
                 If Not IsNothing(Request.QueryString("DoCode")) Then
                     sCareUserCode = Request.QueryString("DoCode")
                 End If
@@ -318,13 +315,13 @@ Partial Public Class EMR_TeatmentSummaryPrint
                     Dim dvEMRIP As System.Web.UI.HtmlControls.HtmlGenericControl = ipDynamicPageDisplayBLL.GetHTMLDataForDynamicDisplay(strIpNumber, strHospitalCode, dateSearch, sCareUserCode, strPtNo, "", "", "")
 
                     If Not IsNothing(dvEMRIP) Then
-                        Dim strBilHTML As New IO.StringWriter
-                        Dim objBilHTML As New HtmlTextWriter(strBilHTML)
+                        Dim strDynamicHTML As New IO.StringWriter
+                        Dim objDynamicHTML As New HtmlTextWriter(strDynamicHTML)
 
-                        dvEMRIP.RenderControl(objBilHTML)
-                        If strBilHTML.ToString() <> "" Then
-                            If strBilHTML.ToString().Trim() <> "<div></div>" Then
-                                sb.AppendLine(strBilHTML.ToString())
+                        dvEMRIP.RenderControl(objDynamicHTML)
+                        If strDynamicHTML.ToString() <> "" Then
+                            If strDynamicHTML.ToString().Trim() <> "<div></div>" Then
+                                sb.AppendLine(strDynamicHTML.ToString())
 
                             End If
                         End If
@@ -333,25 +330,24 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
                 'End code for IP Dynamic pages 
 
-                Dim generation = New GenFunction()
                 Dim sLoginCode As String = ""
                 Dim strAction As String = "Consultation"
                 Dim dtselectedDate As Date = Nothing
                 If Not IsNothing(Request("SelDate")) Then
-                    If generation.ConvertToDate(Request("SelDate"), dtselectedDate, "dd/MM/yyyy") = False Then
+                    If genFunc.ConvertToDate(Request("SelDate"), dtselectedDate, "dd/MM/yyyy") = False Then
                         dtselectedDate = Nothing
 
                     End If
                 End If
-                Dim sPtNoo As String = ""
+                Dim sPtNo As String = ""
 
                 If Not IsNothing(Request("pt_no")) Then
-                    sPtNoo = Request("pt_no")
+                    sPtNo = Request("pt_no")
                 End If
 
-                Dim stripNo As String = ""
+                Dim sIpNo As String = ""
                 If Not IsNothing(Request("IpNo")) Then
-                    stripNo = Request("IpNo")
+                    sIpNo = Request("IpNo")
                 End If
 
 
@@ -362,15 +358,15 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 Dim dynamic As New EMRIPDynamicPageGenerationDto()
                 Dim BLL As New Domain.EMRIPDynamicPageGenerationBLL
                 Dim dtDynamic As New DataTable
-                dtDynamic = BLL.GetEdnTypeofSavedData(sPtNoo, "", "", sLoginCode, stripNo, strAction, dtselectedDate, "", "IP", "", "")
+                dtDynamic = BLL.GetEdnTypeofSavedData(sPtNo, "", "", sLoginCode, sIpNo, strAction, dtselectedDate, "", "IP", "", "")
                 If Not dtDynamic Is Nothing AndAlso dtDynamic.Rows.Count > 0 Then
                     For i = 0 To dtDynamic.Rows.Count - 1
                         dynamic.EdnType = dtDynamic.Rows(i)("EDN_TYPE").ToString
-                        dynamic.IpNo = stripNo
+                        dynamic.IpNo = sIpNo
                         dynamic.OPIP = "IP"
                         dynamic.VisitSlNo = ""
                         dynamic.DoctorCode = IIf(Not IsDBNull(dtDynamic.Rows(i)("DO_CODE")), dtDynamic.Rows(i)("DO_CODE").ToString, "")
-                        dynamic.PtNo = sPtNoo
+                        dynamic.PtNo = sPtNo
 
                         dynamic.IcnSlno = IIf(Not IsDBNull(dtDynamic.Rows(i)("ICN_SLNO")), dtDynamic.Rows(i)("ICN_SLNO").ToString, "")
                         dynamic.DFC_SLNO = ""
@@ -401,7 +397,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
                 Dim dtMultiFreq As New DataTable
                 Dim ipTreatmentSumReportBLL As New Domain.IpPatientRoundsBLL
-                dt = ipTreatmentSumReportBLL.GetRoundsofDoctor("", ipConsultDto.PatientNo, 0, "A", stripNo)
+                dt = ipTreatmentSumReportBLL.GetRoundsofDoctor("", ipConsultDto.PatientNo, 0, "A", sIpNo)
                 If Not (dt Is Nothing) AndAlso dt.Rows.Count > 0 Then
 
 
@@ -699,7 +695,6 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 End If
 
                 Dim bCare As Boolean = False
-                Dim objipRoundsBLL As New Domain.IpPatientRoundsBLL
                 If Val(sOpnKey) > 0 Then
                     dt = ipTreatmentSumReportBLL.GetRoundsofDoctor(ipConsultDto.OpnKey, ipConsultDto.PatientNo, 0, "S", "")
                 End If
