@@ -228,7 +228,6 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
             Dim objDiagBLL As New DiagnosisBLL
             Dim blnSecDiag As Boolean = False
-            Dim blnOtherDiag As Boolean = False
             Dim RowCount As Integer = 0
             dtTemp = objDiagBLL.LoadDiagnosis(sPatientNo, sOpnKey)
             If dtTemp.Rows.Count > 0 Or objOpConsult.OtherDiagnosis.Trim.Length > 0 Then
@@ -494,7 +493,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 sb.AppendLine("</table>")
             End If
             Dim objPrescripBLL As New PrescriptionBLL
-            Dim sDosage As Double = 0.0
+            Dim dDosage As Double = 0.0
             Dim sPeriod As String = ""
             Dim sApp As String = "N"
             Dim dtMulti As DataTable = New DataTable
@@ -531,9 +530,9 @@ Partial Public Class EMR_TeatmentSummaryPrint
                 For Each row In dtTemp.Rows
                     RowCount = RowCount + 1
                     If Not IsDBNull(row("Dosage")) Then
-                        sDosage = Val(row("Dosage"))
+                        dDosage = Val(row("Dosage"))
                     Else
-                        sDosage = 0.0
+                        dDosage = 0.0
                     End If
                     sb.AppendLine("<tr>")
                     sb.AppendLine("<td class='TableData'>" & RowCount & "</td>")
@@ -603,8 +602,8 @@ Partial Public Class EMR_TeatmentSummaryPrint
                         If blnFirst = True Then
                             sb.AppendLine("<td class='TableData'>" & sFreqDose & "</td>")
                         Else
-                            If sDosage <> 0 Then
-                                sb.AppendLine("<td class='TableData'>" & sDosage & " " & StrConv(IIf(IsDBNull(row("UOM")), "", row("UOM")), vbProperCase) & "</td>")
+                            If dDosage <> 0 Then
+                                sb.AppendLine("<td class='TableData'>" & dDosage & " " & StrConv(IIf(IsDBNull(row("UOM")), "", row("UOM")), vbProperCase) & "</td>")
                             Else
                                 sb.AppendLine("<td class='TableData'></td>")
                             End If
@@ -613,13 +612,13 @@ Partial Public Class EMR_TeatmentSummaryPrint
                         sb.AppendLine("<td class='TableData'>" & sFrequency & "</td>")
                     Else
                         If Not IsDBNull(row("Dosage")) Then
-                            sDosage = Val(row("Dosage"))
+                            dDosage = Val(row("Dosage"))
                         Else
-                            sDosage = 0.0
+                            dDosage = 0.0
                         End If
 
-                        If sDosage <> 0 Then
-                            sb.AppendLine("<td class='TableData'>" & sDosage & " " & StrConv(IIf(IsDBNull(row("UOM")), "", row("UOM")), vbProperCase) & "</td>")
+                        If dDosage <> 0 Then
+                            sb.AppendLine("<td class='TableData'>" & dDosage & " " & StrConv(IIf(IsDBNull(row("UOM")), "", row("UOM")), vbProperCase) & "</td>")
                         Else
                             sb.AppendLine("<td class='TableData'></td>")
                         End If
@@ -714,7 +713,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
             'Allergies
 
-            'Result -- Reports and Kotes
+            'Result -- Reports and Notes
             dtCompExam = objEMRItem.LoadCompExam(sOpnKey, "8", , , , , 0)
             If dtCompExam.Rows.Count > 0 Then
                 sb.AppendLine(" <table class='TableData' style='width:100%;'>")
@@ -736,20 +735,20 @@ Partial Public Class EMR_TeatmentSummaryPrint
             If dtCompExam.Rows.Count > 0 Then
                 sb.AppendLine(" </table>")
             End If
-            'Result -- Reports and Kotes
+            'Result -- Reports and Notes
 
-            Dim strTSurgery As Boolean = False
+            Dim blnTSurgery As Boolean = False
             If objOpConsult.TreatmentSurgeryOtherReports.Trim.Length > 0 Or objOpConsult.TreatmentSurgeryPlan.Trim.Length > 0 _
                          Or objOpConsult.TreatmentSurgeryProcedure.Trim.Length > 0 _
                          Or objOpConsult.TreatmentSurgeryObservationNotes.Trim.Length > 0 _
                          Or objOpConsult.TreatmentSurgeryHandout.Trim.Length > 0 _
                          Or objOpConsult.TreatmentSurgeryAnaesthesiaNotes.Trim.Length > 0 Then
-                strTSurgery = True
+                blnTSurgery = True
             Else
-                strTSurgery = False
+                blnTSurgery = False
             End If
 
-            If strTSurgery = True Then
+            If blnTSurgery = True Then
                 sb.AppendLine(" <table class='TableData' style='width:100%;'>")
 
                 If objOpConsult.TreatmentSurgeryOtherReports.Trim.Length > 0 Then
@@ -1002,10 +1001,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
             End If
 
             If dtDialysis.Rows.Count > 0 Then
-                Dim dtm As Integer = dtDialysis.Rows.Count - 1
-                Dim dh As Integer = 0
-
-                For i As Integer = dh To dtm
+                For i As Integer = 0 To dtDialysis.Rows.Count - 1
                     sb.AppendLine("<div class='TSDashBoard SixtyPerW W98' style='padding-top:2px;'>")
                     sb.AppendLine("<h1 class='PrintSubTitle'><b>Dialysis Request Details</b></h1>")
                     sb.AppendLine("<table class='TableData' style='width:100%;border:none;' cellspacing='0' cellpadding='0'>")
