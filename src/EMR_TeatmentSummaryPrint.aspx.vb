@@ -3,13 +3,11 @@ Imports Cylaza.Sysatro.CAS.Core
 Imports System.Web
 
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
 Partial Public Class EMR_TeatmentSummaryPrint
     Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 
     Private Function LoadTreatment_SummaryOld(ByVal sPatientNo As String, ByVal sDoctor As String, sOpnKey As String) As String
-        Dim cdb As New ClassDbFunctions
         Dim oEMRItemBLL As New EMRItemBLL
         Dim dt As New DataTable
         Dim Mainstr As New System.Text.StringBuilder
@@ -122,7 +120,6 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
             Dim oDiagnosiBLL As New Cylaza.Sysatro.CAS.Domain.DiagnosisBLL
             Dim blSecDisp As Boolean = False
-            Dim bIsThereDiagnosis As Boolean = False
 
 
             dt = oDiagnosiBLL.LoadDiagnosis(sPatientNo, sOpnKey, "", "")
@@ -660,13 +657,11 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
             LoadTreatment_SummaryOld = Mainstr.ToString
         Catch ex As Exception
-            Dim gfCapture As New GenFunction
-            gfCapture.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            gf.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
 
 
     End Function
 
 End Class
-#Enable Warning BC42105 ' Function doesn't return a value on all code paths
 #Enable Warning BC42105 ' Function doesn't return a value on all code paths
