@@ -275,10 +275,9 @@ Partial Class EMR_TeatmentSummaryPrint
             LoadTreatmentSummaryIp()
             CL_GenFunc.RunScript(Me, "SetWidth();", True)
         Catch ex As Exception
-            Dim ObjException As Exception = ex
             Dim Cn_GenFun As GenFunction
             Cn_GenFun = New GenFunction
-            Cn_GenFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ObjException.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ObjException, "", "")
+            Cn_GenFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
     Private Function PdfUpload(ByVal FileName As String, ByVal sfilename As String) As Boolean
@@ -334,10 +333,9 @@ Partial Class EMR_TeatmentSummaryPrint
             Return True
 
         Catch ex As Exception
-            Dim ObjException As Exception = ex
             Dim Cn_GenFun As GenFunction
             Cn_GenFun = New GenFunction
-            Cn_GenFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ObjException.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ObjException, "", "")
+            Cn_GenFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return False
         End Try
     End Function
@@ -418,8 +416,7 @@ Partial Class EMR_TeatmentSummaryPrint
                 Return input
             End If
         Catch ex As Exception
-            Dim ObjException As Exception = ex
-            CL_GenFunc.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ObjException.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ObjException, "", "")
+            CL_GenFunc.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return ""
         End Try
     End Function
@@ -433,8 +430,7 @@ Partial Class EMR_TeatmentSummaryPrint
                 Return input
             End If
         Catch ex As Exception
-            Dim ObjException As Exception = ex
-            CL_GenFunc.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ObjException.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ObjException, "", "")
+            CL_GenFunc.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return ""
         End Try
     End Function
