@@ -408,7 +408,7 @@ Partial Public Class EMR_TeatmentSummaryPrint
 
             Dim objInvstBLL As New InvestigationBLL
 
-            dtTemp = objInvstBLL.LoadInvestigations(Val(sOpnKey), 0, Request("DoCode"))
+            dtTemp = objInvstBLL.LoadInvestigations(Val(sOpnKey), InvestigationDto.InvestigationType.ClinicalNote, Request("DoCode"))
             If dtTemp.Rows.Count > 0 Then
                 'OpenInvestigation
                 sb.AppendLine("<table class='TableData  TableDataHover' style='width:100%;'>")
